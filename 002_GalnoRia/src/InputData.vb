@@ -1,0 +1,6 @@
+Public Class InputData
+    ''' <summary>
+    ''' The URLs a job works through. Nothing until assigned.
+    ''' </summary>
+    Public urlList As List(Of String)
+End Class
