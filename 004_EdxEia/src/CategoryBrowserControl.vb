@@ -123,7 +123,7 @@ Public Class CategoryBrowserControl
         For i = 0 To Me.childCategoryIds.Count - 1
             ' The integer id becomes the item Name, so category items have numeric names. Series
             ' names must not pass IsNumeric or they are treated as categories.
-            Me.ChildListView.Items.Add(childCategoryIds(i), childCategoryDescriptions(i), 0)
+            Me.ChildListView.Items.Add(CStr(childCategoryIds(i)), childCategoryDescriptions(i), 0)
             Me.ChildListView.Items(key).ToolTipText = Nothing
             key += 1
         Next

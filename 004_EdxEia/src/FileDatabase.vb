@@ -1,5 +1,5 @@
 Imports EViewsEdx
-Imports CategoryBrowserControl
+Imports EdxEia.CategoryBrowserControl
 
 ''' <summary>
 ''' Read-only view of one bulk file. The file is scanned once when opened, and counts, searches and
