@@ -891,7 +891,7 @@ Partial Public Class CategoryBrowserControl
             taginfo = activeTags.Item(tagIndex)
             ' Stored in lowercase, the same form the other handlers use for tag ids.
             taginfo.tagId = StrConv(tagId, vbLowerCase)
-            taginfo.disabledTagId = CBool(False)
+            taginfo.disabledTagId = Nothing
         Else
             ' Appending to both activeTags and MenuStrip1 keeps the tag menus at the end of the
             ' bar in activeTags order. This method does not reload; callers that want the list

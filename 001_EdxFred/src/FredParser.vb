@@ -435,8 +435,8 @@ Public Class FredParser
                 Else
                     Dim index As Integer = unitsShort.IndexOf(" Chn. ")
                     If (index >= 0) Then
-                        unitsShort = Strings.Left(unitsShort, (index - 1)) &
-                          Strings.Mid(unitsShort, (index + 5))
+                        unitsShort = Strings.Left(unitsShort, index) &
+                          Strings.Mid(unitsShort, (index + 6))
                     End If
                 End If
             ElseIf (Me.val = "title") Then
@@ -505,13 +505,12 @@ Public Class FredParser
             Return False
         End If
         If Len(seriesStart) > 0 Then
-            ' When "M" or "Q" is absent, the letter goes after the first four characters. "199001"
-            ' with freq "M" becomes "1990M01", and for "Q" only the last character is kept after
-            ' the letter.
-            If freq = "M" And InStr(seriesStart, "M") <= 0 Then
-                seriesStart = Left(seriesStart, 4) & "M" & Mid(seriesStart, 5)
-            ElseIf freq = "Q" And InStr(seriesStart, "Q") <= 0 Then
-                seriesStart = Left(seriesStart, 4) & "Q" & Right(seriesStart, 1)
+            ' Monthly and quarterly dates take the letter after the year: "1990-01-01" with
+            ' frequency_short "M" becomes "1990M01", and "1990-04-01" with "Q" becomes "1990Q2".
+            If freqShort = "M" And InStr(seriesStart, "M") <= 0 Then
+                seriesStart = Left(seriesStart, 4) & "M" & Mid(seriesStart, 6, 2)
+            ElseIf freqShort = "Q" And InStr(seriesStart, "Q") <= 0 Then
+                seriesStart = Left(seriesStart, 4) & "Q" & ((CInt(Mid(seriesStart, 6, 2)) + 2) \ 3)
             ElseIf Len(seriesStart) = 8 Then
                 seriesStart = Left(seriesStart, 4) & "-" & Mid(seriesStart, 5, 2) & "-" & Right(seriesStart, 2)
             End If
@@ -520,10 +519,10 @@ Public Class FredParser
             attributeBufferIndex += 1
         End If
         If Len(seriesEnd) > 0 Then
-            If freq = "M" And InStr(seriesEnd, "M") <= 0 Then
-                seriesEnd = Left(seriesEnd, 4) & "M" & Mid(seriesEnd, 5)
-            ElseIf freq = "Q" And InStr(seriesEnd, "Q") <= 0 Then
-                seriesEnd = Left(seriesEnd, 4) & "Q" & Right(seriesEnd, 1)
+            If freqShort = "M" And InStr(seriesEnd, "M") <= 0 Then
+                seriesEnd = Left(seriesEnd, 4) & "M" & Mid(seriesEnd, 6, 2)
+            ElseIf freqShort = "Q" And InStr(seriesEnd, "Q") <= 0 Then
+                seriesEnd = Left(seriesEnd, 4) & "Q" & ((CInt(Mid(seriesEnd, 6, 2)) + 2) \ 3)
             ElseIf Len(seriesEnd) = 8 Then
                 seriesEnd = Left(seriesEnd, 4) & "-" & Mid(seriesEnd, 5, 2) & "-" & Right(seriesEnd, 2)
             End If

@@ -93,7 +93,7 @@ Public Class ServerDatabase
         ' Error statuses are read whatever their content type, so callers can parse the error
         ' body. A success is only read when it is JSON, unless requireJsonContent is False.
         If status >= 400 OrElse _
-           (Left(req.GetResponse.ContentType, 16) = "application/json" _
+           (Left(response.ContentType, 16) = "application/json" _
            Or requireJsonContent = False) Then
 
             ' ContentLength is -1 when the server sends no length. A declared length of 0 gives an
@@ -107,7 +107,7 @@ Public Class ServerDatabase
                     Dim read = responseStream.Read(content, total, totalLength - total)
                     ' The stream ended before the declared length: the result is False, with
                     ' content only partly filled.
-                    If read = 0 Then Return False
+                    If read = 0 Then response.Close() : Return False
                     total += read
                 Loop
             Else
@@ -132,12 +132,14 @@ Public Class ServerDatabase
 
             ' An error body is read but still reported as False. True means a status below 400
             ' with the whole body in content.
+            response.Close()
             Return HttpStatusCode.BadRequest > status
 
         End If
 
         ' A successful reply that is not JSON returns False and leaves content as the caller
         ' passed it.
+        response.Close()
         Return False
     End Function
 
@@ -810,8 +812,7 @@ Public Class ServerDatabase
                     Dim url = rootUrl & "/series/search?" & _
                                         searchArgs & _
                                         "limit=" & limit & "&" & _
-                                        filterArgs & SortOrderCriteria & _
-                                        SortOrderCriteria & suffix
+                                        filterArgs & SortOrderCriteria & suffix
                     Dim content As Byte() = Nothing
                     Dim status As HttpStatusCode
                     If FetchUrl(url, content, status) Then

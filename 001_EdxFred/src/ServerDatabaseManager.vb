@@ -41,6 +41,13 @@ Public Class ServerDatabaseManager
     End Sub
 
     Function ConfigurePreferences(server As String, username As String, password As String, ByRef prefs As String) As Boolean Implements IDatabaseManager.ConfigurePreferences
+        Dim dialog As New ServerPreferencesDialog
+        dialog.ApiKeyTextBox.Text = defaultApiKey
+        If dialog.ShowDialog() = DialogResult.OK Then
+            defaultApiKey = dialog.ApiKeyTextBox.Text
+            prefs = "ApiKey:" & defaultApiKey
+            Return True
+        End If
         Return False
     End Function
 

@@ -1,6 +1,6 @@
 Imports System.Windows
 Imports System.Windows.Forms
-Imports SDMXServerDatabase
+Imports GalnoRia.SDMXServerDatabase
 Imports EViewsEdx
 Imports System.IO
 

@@ -89,8 +89,7 @@ Public Class FileDatabase
     ''' <include file="Doc.xml" path="docs/members[@name='FileDatabase']/ReadObject/*" />
     Public Sub ReadObject(ByVal objectId As String, ByVal destFreqInfo As String, ByRef attr As Object, ByRef vals As Object, ByRef ids As Object) Implements IDatabase.ReadObject
 
-        ' Reads only find files whose reader was cached by an earlier search, so reading an id
-        ' before any search has loaded its file fails here. A missing series fails too, and both
+        ' An id whose file is not a data file of the folder, or a missing series, fails, and both
         ' reach the host as a COM error.
         If (Not parser.ReadSeriesInFile(objectId, attr, vals, ids)) Then
             Throw New System.Runtime.InteropServices.COMException("", -2147220491)
@@ -102,7 +101,7 @@ Public Class FileDatabase
     ''' <include file="Doc.xml" path="docs/members[@name='FileDatabase']/ReadObjectAttributes/*" />
     Public Sub ReadObjectAttributes(ByVal objectId As String, ByVal destFreqInfo As String, ByRef attr As Object) Implements IDatabase.ReadObjectAttributes
 
-        ' Fails the same way when no search has yet cached a reader for the file named in the id.
+        ' Fails the same way when the id names no data file of the folder.
         If (Not parser.ReadSeriesAttributesInFile(objectId, attr)) Then
             Throw New System.Runtime.InteropServices.COMException("Could not read attributes", -2147219387)
         End If
@@ -215,7 +214,7 @@ Public Class FileDatabase
             ' Each result value is a table of attribute name to value. Column 0 of attr gets the
             ' name and column 1 the text value.
             Dim ht As Hashtable = searchEnumerator.Value
-            attr = New Object(ht.Count, 1) {}
+            attr = New Object(ht.Count - 1, 1) {}
             Dim i As Integer = 0
             For Each key As String In ht.Keys
                 attr(i, 0) = key

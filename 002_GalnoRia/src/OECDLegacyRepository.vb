@@ -66,7 +66,7 @@ Public Class OECDLegacyRepository
 
 		If seriesKey <> "" Then url = $"{url}/{seriesKey}"
 		url = $"{url}/all"
-		Dim file As String = SDMXDownloader.DownloadFile(url, "OECD", SDMXResourceType.Data, , , cancellationToken)
+		Dim file As String = SDMXDownloader.DownloadFile(url, "OECD", SDMXResourceType.Dataset, , , cancellationToken)
 		Return file
 	End Function
 
@@ -77,7 +77,7 @@ Public Class OECDLegacyRepository
 	Public Function GetSingleSeries(datasetId As String, seriesKey As String) As String Implements ISdmxRepository.GetSingleSeries
 		Dim url As String
 		url = $"{baseUrl}/GetData/{datasetId}/{seriesKey}"
-		Dim file As String = SDMXDownloader.DownloadFile(url, "OECD", SDMXResourceType.Data)
+		Dim file As String = SDMXDownloader.DownloadFile(url, "OECD", SDMXResourceType.Dataset)
 		Return file
 	End Function
 End Class

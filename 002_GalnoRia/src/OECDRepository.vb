@@ -76,7 +76,7 @@ Public Class OECDRepository
 		' The SDMX firstNObservations=1 parameter limits each series to one observation. The file
 		' then lists the available series keys without their full history.
 		url = $"{url}?firstNObservations=1"
-		Dim file As String = SDMXDownloader.DownloadFile(url, "OECD", SDMXResourceType.Data, , , cancellationToken)
+		Dim file As String = SDMXDownloader.DownloadFile(url, "OECD", SDMXResourceType.Dataset, , , cancellationToken)
 		Return file
 	End Function
 
@@ -86,7 +86,7 @@ Public Class OECDRepository
 	Public Function GetSingleSeries(datasetId As String, seriesKey As String) As String Implements ISdmxRepository.GetSingleSeries
 		Dim url As String
 		url = $"{baseUrl}/data/{datasetId}/{seriesKey}"
-		Dim file As String = SDMXDownloader.DownloadFile(url, "OECD", SDMXResourceType.Data)
+		Dim file As String = SDMXDownloader.DownloadFile(url, "OECD", SDMXResourceType.Dataset)
 		Return file
 	End Function
 

@@ -143,6 +143,7 @@ Public Class SDMXDownloader
           Dim readAsGzip As Boolean = CheckIfGzip(buffer)
 
           ' FileMode.Create truncates any file already at this path.
+          IO.Directory.CreateDirectory(String.Format("{0}\{1}", FileStorageCache.galnoRiaTempFolder, agencyName))
           Using outFile As FileStream = New FileStream(filePath, FileMode.Create)
             If responseAlreadyCompressed OrElse readAsGzip Then
               ' If content already gzipped, don't apply gzip again

@@ -11,7 +11,7 @@ Imports System.Runtime.InteropServices
 ''' </remarks>
 <ClassInterface(ClassInterfaceType.None)>
 <ComVisible(True)>
-<ProgId(myProgId)>
+<ProgId(SDMXInseeDbMgr.myProgId)>
 Public Class SDMXInseeDbMgr
     Implements EViewsEdx.IDatabaseManager
     Public Const myProgId As String = "GalnoRiaInsee.DatabaseManager"
@@ -65,7 +65,7 @@ Public Class SDMXInseeDbMgr
     Function OpenDb(databaseId As String, oc_mode As EViewsEdx.OpenCreateMode, rw_mode As EViewsEdx.ReadWriteMode, server As String, username As String, password As String) As EViewsEdx.IDatabase Implements EViewsEdx.IDatabaseManager.OpenDb
         ' The server, user name, password and mode arguments are ignored, and every database opens
         ' against defaultServerUrl.
-        Return New SDMXServerDatabase(databaseId, defaultServerUrl, allDataSetsUrl, DataSourceCaseConvert.fromUpperCase, DataEncodingType.asIs, Nothing, "")
+        Return New SDMXServerDatabase(databaseId, defaultServerUrl, allDataSetsUrl, DataSourceCaseConvert.Upper, DataEncodingType.None, Nothing, "")
     End Function
 
     Function ProposeName(ByRef objectId As String, destFormat As EViewsEdx.DbFormat, destFreqInfo As String) As Boolean Implements EViewsEdx.IDatabaseManager.ProposeName

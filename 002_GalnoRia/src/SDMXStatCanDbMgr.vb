@@ -69,7 +69,7 @@ Public Class SDMXStatCanDbMgr
     ''' server.
     ''' </summary>
     Public Function OpenDb(ByVal databaseId As String, ByVal oc_mode As OpenCreateMode, ByVal rw_mode As ReadWriteMode, ByVal server As String, ByVal username As String, ByVal password As String) As IDatabase Implements IDatabaseManager.OpenDb
-        Return New SDMXServerDatabase(databaseId, defaultServerUrl, allDataSetsUrl, DataSourceCaseConvert.ccSensitive, DataEncodingType.encodeEViewsXml, Nothing, dataBroswerBaseUrl)
+        Return New SDMXServerDatabase(databaseId, defaultServerUrl, allDataSetsUrl, DataSourceCaseConvert.None, DataEncodingType.None, Nothing, dataBroswerBaseUrl)
     End Function
 
     Public Function ProposeName(ByRef objectId As String, ByVal destFormat As DbFormat, ByVal destFreqInfo As String) As Boolean Implements IDatabaseManager.ProposeName

@@ -10,7 +10,7 @@ Imports System.Runtime.InteropServices
 ''' </remarks>
 <ClassInterface(ClassInterfaceType.None)>
 <ComVisible(True)>
-<ProgId(myProgId)>
+<ProgId(SDMXUNDatabaseManager.myProgId)>
 Public Class SDMXUNDatabaseManager
     Implements EViewsEdx.IDatabaseManager
     Public Const myProgId As String = "GalnoRiaUN.DatabaseManager"
@@ -64,7 +64,7 @@ Public Class SDMXUNDatabaseManager
     Function OpenDb(databaseId As String, oc_mode As EViewsEdx.OpenCreateMode, rw_mode As EViewsEdx.ReadWriteMode, server As String, username As String, password As String) As EViewsEdx.IDatabase Implements EViewsEdx.IDatabaseManager.OpenDb
         ' Server, credentials and mode arguments are ignored. allDataSetsUrl is passed with its
         ' "<AGENCY_ID>" placeholder, and this class never fills it in.
-        Return New SDMXServerDatabase(databaseId, defaultServerUrl, allDataSetsUrl, DataSourceCaseConvert.fromLowerCase, DataEncodingType.asIs, Nothing, "")
+        Return New SDMXServerDatabase(databaseId, defaultServerUrl, allDataSetsUrl, DataSourceCaseConvert.Lower, DataEncodingType.None, Nothing, "")
     End Function
 
     Function ProposeName(ByRef objectId As String, destFormat As EViewsEdx.DbFormat, destFreqInfo As String) As Boolean Implements EViewsEdx.IDatabaseManager.ProposeName

@@ -271,8 +271,8 @@ Public Class SDMXWebServiceParser
 
             Dim typeName As String = Nothing
 
-            ' The case conversion happens before the "__" and "s<number>" parsing. The "s" prefix
-            ' and the type-name pattern only match lower-case text.
+            ' The case conversion happens before the "__" and "s<number>" parsing. The type-name
+            ' pattern only matches lower-case text.
             If conversion = DataSourceCaseConvert.Upper Then
                 id = id.ToUpper()
             ElseIf conversion = DataSourceCaseConvert.Lower Then
@@ -283,9 +283,9 @@ Public Class SDMXWebServiceParser
             If id.Contains("__") Then
                 selIdentifier = id.Substring(id.IndexOf("__") + 2)
 
-                If selIdentifier.StartsWith("s") Then
+                If selIdentifier.StartsWith("s", StringComparison.OrdinalIgnoreCase) Then
                     Dim t As String = selIdentifier
-                    t = t.TrimStart("s"c)
+                    t = t.TrimStart("s"c, "S"c)
                     If IsNumeric(t) Then
                         byIndex = False
                         selIdentifier = t
@@ -312,7 +312,8 @@ Public Class SDMXWebServiceParser
                 ' A failed download is not reported. rdr stays Nothing and the function returns
                 ' False.
                 Try
-                    dataReader = GetDataSetData(id, emptyErrorMsg2, emptyContentType, serId)
+                    ' A series chosen by position needs the whole dataset ("DS__*").
+                    dataReader = GetDataSetData(If(byIndex, id, Split(id, "__")(0) + "__*"), emptyErrorMsg2, emptyContentType, serId)
                     id = ReplaceWithStringComparison(id, ".SDMX", "", StringComparison.InvariantCultureIgnoreCase)
                     rdr = GetSdmxReaderFromObjectId(id)
                 Catch ex As Exception
@@ -373,7 +374,8 @@ Public Class SDMXWebServiceParser
         Dim dimSearchString As String = ""
 
         Dim allDsContent As String = ""
-        Dim url As String = serverUrl + serverUrlPostfix
+        ' The placeholder is removed so the dataflow list is requested for all agencies.
+        Dim url As String = Replace(serverUrl + serverUrlPostfix, "/<AGENCY_ID>", "")
 
         Dim selections As Hashtable = New Hashtable
         Dim dimsCol As ArrayList = New ArrayList
@@ -507,6 +509,7 @@ Public Class SDMXWebServiceParser
                     If (Not dimId.Contains("*")) And Not selId.Contains("*") Then
                         selections.Add(dimId, selId)
                     End If
+                    searchDimensions = False
                 End If
             End If
         End If
@@ -603,19 +606,20 @@ Public Class SDMXWebServiceParser
 
                     ' Positional key: the i-th dot part of s(1) is paired with the i-th DSD
                     ' dimension. For dims {FREQ, CURRENCY} and "EXR__M.USD", searchExpression
-                    ' becomes "EXR__FREQ=M.CURRENCY=USD". s(1) must have at least as many dot
-                    ' parts as there are dimensions.
+                    ' becomes "EXR__FREQ=M.CURRENCY=USD". Missing or empty dot parts are open ("*"),
+                    ' so "EXR__M" and "EXR__*" select every series with FREQ M, or every series.
                     searchExpression = s(0) + "__"
                     Dim i1 As Integer
+                    Dim keyParts() As String = If(s.Length > 1, s(1), "").Split(".")
                     For i1 = 0 To dimsCol.Count - 1
                         dimServerName = dimsCol.Item(i1).ToString()
-                        serverDimValue = s(1).Split(".")(i1)
+                        serverDimValue = If(i1 < keyParts.Length AndAlso keyParts(i1) <> "", keyParts(i1), "*")
                         searchExpression += dimServerName + "=" + serverDimValue + "."
                     Next
 
                     searchExpression = searchExpression.TrimEnd(".").ToUpper()
 
-                    selectionString = s(1).ToUpper
+                    selectionString = If(s.Length > 1, s(1), "").ToUpper
                 Else
 
                     ' The key is rebuilt in DSD order. A dimension without a selection, or with
@@ -803,7 +807,7 @@ Public Class SDMXWebServiceParser
     ''' <param name="rsContentType"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetDataSetList(ByRef rfrmParent As UserControl,
+    Public Function GetDataSetList(ByRef rfrmParent As Control,
                                    ByVal vsURL As String, ByRef rsErrorMsg As String,
                                    Optional ByRef rsContentType As String = Nothing,
                                    Optional ByVal vDisplayWait As Boolean = True) As String
@@ -1052,7 +1056,7 @@ Public Class SDMXWebServiceParser
     ''' <param name="rsDsetId"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetDimensions(ByRef rfrmParent As UserControl, ByVal agencyID As String, ByVal dsdID As String, ByRef rsErrorMsg As String, ByRef rsDsetId As String) As ArrayList
+    Public Function GetDimensions(ByRef rfrmParent As Control, ByVal agencyID As String, ByVal dsdID As String, ByRef rsErrorMsg As String, ByRef rsDsetId As String) As ArrayList
 
         Dim url As String = serverUrl + serverUrlPostfix
         Dim dims As ArrayList = New ArrayList
@@ -1199,7 +1203,7 @@ Public Class SDMXWebServiceParser
 
     End Function
 
-    Public Function GetDimensions1(ByRef rfrmParent As UserControl, ByVal agencyID As String, ByVal dsdID As String, ByRef rsErrorMsg As String, ByRef rDsdContents As String, ByRef dsetId As String) As SortedList
+    Public Function GetDimensions1(ByRef rfrmParent As Control, ByVal agencyID As String, ByVal dsdID As String, ByRef rsErrorMsg As String, ByRef rDsdContents As String, ByRef dsetId As String) As SortedList
 
         Dim sortedDims As SortedList = New SortedList
 
@@ -1377,7 +1381,7 @@ Public Class SDMXWebServiceParser
 
     End Function
 
-    Public Function GetDimensionsFromBulk(ByRef rfrmParent As UserControl, ByVal agencyID As String, ByVal dsdID As String, ByRef rsErrorMsg As String, ByRef rDsdContents As String, ByRef dsetId As String) As SortedList
+    Public Function GetDimensionsFromBulk(ByRef rfrmParent As Control, ByVal agencyID As String, ByVal dsdID As String, ByRef rsErrorMsg As String, ByRef rDsdContents As String, ByRef dsetId As String) As SortedList
         'Data structures
 
         ''2013-06-21, replace DimCodeList data structure with SortedList as GetDimensions1, GetDimensionFromBulk
@@ -1507,7 +1511,7 @@ Public Class SDMXWebServiceParser
     ''' <param name="rsErrorMsg"></param>
     ''' <returns>string  - the content which was downloaded</returns>
     ''' <remarks></remarks>
-    Public Function DownloadData(ByRef rfrmParent As UserControl,
+    Public Function DownloadData(ByRef rfrmParent As Control,
                                  ByVal vsURL As String, ByRef rsErrorMsg As String, resourceType As SDMXResourceType,
                                  Optional ByRef rsContentType As String = Nothing,
                                  Optional ByVal vsLoadingText As String = "", Optional ByVal vbDisplayWait As Boolean = False,
@@ -1573,6 +1577,7 @@ Public Class SDMXWebServiceParser
             dataFrm.DownloadTask(vsURL)
             contents = dataFrm.GetContent()
             rsContentType = dataFrm.GetContentType()
+            rsErrorMsg = dataFrm.GetErrorMsg()
 
         End If
 

@@ -97,6 +97,9 @@ Public Class SdmxParser
             xmlSdmxReader = XmlDataReader.InitializeXmlDataReader(sdmxDataFilePath, sdmxDataFileType, vers, dsdFilesList)
 
             If xmlSdmxReader IsNot Nothing Then
+                ' Series ids start with the file name, "data__KEY" for data.xml, which is how
+                ' GetSdmxReaderFromObjectId finds the file again.
+                xmlSdmxReader.DatasetID = xmlSdmxReader.GetFileName(sdmxDataFilePath)
                 sdmxDataReaders.Add(sdmxDataFilePath.ToLower(), xmlSdmxReader)
 
             End If
@@ -131,9 +134,9 @@ Public Class SdmxParser
             parts = Split(id, "__")
             Dim isNamed As Boolean = True
             Dim seriesKey As String = id.Substring(id.IndexOf("__") + 2)
-            ' An index needs a "_" after it, so "data__s3" is looked up as the named key "s3".
+            ' An index is "s<n>" alone, as the readers emit it ("data__s007"), or followed by "_".
             Dim indexOfCustom = seriesKey.IndexOf("_")
-            Dim seriesIndex As String = ""
+            Dim seriesIndex As String = seriesKey
             If indexOfCustom > -1 Then
                 seriesIndex = seriesKey.Substring(0, indexOfCustom)
             End If
@@ -169,6 +172,7 @@ Public Class SdmxParser
                 'by index
                 element = xmlSdmxReader.GetSeriesByIndex(CInt(seriesIndex) - 1)
             End If
+            If element Is Nothing Then Return False
             xmlSdmxReader.ReadObjectAttributes(element, htAtt, False)
             If customAttr IsNot Nothing Then
                 ' Index series with a custom suffix are marked as alpha type.
@@ -184,7 +188,7 @@ Public Class SdmxParser
 
 
     ''' <summary>
-    ''' Returns False when no reader is cached for the file or no series matches the id.
+    ''' Returns False when the id names no data file of the folder or no series matches it.
     ''' </summary>
     Function ReadSeriesInFile(ByVal id As String, ByRef attr As Object, ByRef vals As Object, ByRef ids As Object) As Boolean
         Dim xmlSdmxReader As XmlDataReader = GetSdmxReaderFromObjectId(id)
@@ -196,7 +200,7 @@ Public Class SdmxParser
         Dim seriesKey As String = id.Substring(id.IndexOf("__") + 2)
 
         Dim indexOfCustom = seriesKey.IndexOf("_")
-        Dim seriesIndex As String = ""
+        Dim seriesIndex As String = seriesKey
         If indexOfCustom > -1 Then
             seriesIndex = seriesKey.Substring(0, indexOfCustom)
         End If
@@ -251,14 +255,22 @@ Public Class SdmxParser
 
     ''' <summary>
     ''' The file is the id text before the first "__" plus ".xml" in the folder, so "data__s3" maps
-    ''' to "data.xml". Only an already cached reader is returned, and none is created here.
+    ''' to "data.xml". A file no search has loaded yet gets its reader here, as a search would.
     ''' </summary>
     Public Function GetSdmxReaderFromObjectId(ByVal objectId As String) As XmlDataReader
         Dim parts() As String
         parts = Split(objectId, "__")
-        Dim sdmxDataFilePath As String = sdmxPath + "\" + parts(0) + ".xml"
+        Dim sdmxDataFilePath As String = Path.Combine(sdmxPath, parts(0) + ".xml")
         Dim xmlSdmxReader As XmlDataReader
         xmlSdmxReader = sdmxDataReaders(sdmxDataFilePath.ToLower())
+        If xmlSdmxReader Is Nothing Then
+            For Each f As DictionaryEntry In allSdmxFiles
+                If CStr(f.Key).ToLower() = sdmxDataFilePath.ToLower() Then
+                    Dim fInfo As Util.fileInfo = f.Value
+                    SearchFileSeries(f.Key, fInfo.fType, fInfo.fVersion, "", New Hashtable, xmlSdmxReader)
+                End If
+            Next
+        End If
         Return xmlSdmxReader
 
     End Function

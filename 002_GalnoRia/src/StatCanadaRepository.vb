@@ -79,7 +79,7 @@ Public Class StatCanadaRepository
         ' seriesKey is appended even when empty, giving "data/ID/?firstNObservations=1". Only one
         ' observation per series is requested.
         url = $"{url}/{datasetId}/{seriesKey}?firstNObservations=1"
-        Return SDMXDownloader.DownloadFile(url, agencyName, SDMXResourceType.Data, , , cancellationToken)
+        Return SDMXDownloader.DownloadFile(url, agencyName, SDMXResourceType.Dataset, , , cancellationToken)
     End Function
 
     Public Function GetSingleSeries(datasetId As String, seriesKey As String) As String Implements ISdmxRepository.GetSingleSeries
@@ -87,7 +87,7 @@ Public Class StatCanadaRepository
         ' An empty dataset id returns "" instead of a file path.
         If String.IsNullOrEmpty(datasetId) Then Return ""
         url = $"{url}/{datasetId}/{seriesKey}"
-        Return SDMXDownloader.DownloadFile(url, agencyName, SDMXResourceType.Data)
+        Return SDMXDownloader.DownloadFile(url, agencyName, SDMXResourceType.Dataset)
     End Function
 
 End Class

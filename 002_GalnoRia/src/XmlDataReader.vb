@@ -57,7 +57,7 @@ Public MustInherit Class XmlDataReader
     ''' </summary>
     Sub New(ByVal dataFilePath As String, ByVal dsdReader As XmlDsdReader, ByVal datasetID As String)
         structureReader = dsdReader
-        DataFilePath = dataFilePath
+        Me.DataFilePath = dataFilePath
         '2019-05-21: the next line now stores the dataset ID
         datasourceID = datasetID
     End Sub
@@ -333,12 +333,13 @@ Public MustInherit Class XmlDataReader
         vsKey = vsKey.ToLower
         ary = Split(vsKey, "__")
         If serieslist Is Nothing Then
-            If DataFilePath IsNot Nothing AndAlso DataFilePath.Length > 0 Then
-                ' A non-empty file path takes precedence over an already loaded document.
-                serieslist = XmlFileReader.ExtractElementsFromGzipXmlStream(DataFilePath, "Series")
-            ElseIf dataSource IsNot Nothing Then
+            If dataSource IsNot Nothing Then
+                ' A loaded document (a local file) takes precedence; only downloads, which are
+                ' gzip files, are read from the path.
                 serieslist = dataSource.Descendants().
                     Where(Function(x) x.Name.LocalName = "Series")
+            ElseIf DataFilePath IsNot Nothing AndAlso DataFilePath.Length > 0 Then
+                serieslist = XmlFileReader.ExtractElementsFromGzipXmlStream(DataFilePath, "Series")
             End If
         End If
 
@@ -490,9 +491,14 @@ Public MustInherit Class XmlDataReader
         '2019-05-21: 1. get the current datsetID from (renamed) property
         '            2. get the current series info based on provided search epression
         lsDataSetName = DatasetID
-        ' The series list is always re-read from DataFilePath. This replaces the cached serieslist
-        ' that GetSeriesByIndex and GetSeriesByKey reuse.
-        serieslist = XmlFileReader.ExtractElementsFromGzipXmlStream(DataFilePath, "Series")
+        ' The series list is re-read from the loaded document (a local file) or else from the
+        ' gzip file at DataFilePath. This replaces the cached serieslist that GetSeriesByIndex and
+        ' GetSeriesByKey reuse.
+        If dataSource IsNot Nothing Then
+            serieslist = dataSource.Descendants().Where(Function(x) x.Name.LocalName = "Series")
+        Else
+            serieslist = XmlFileReader.ExtractElementsFromGzipXmlStream(DataFilePath, "Series")
+        End If
         For Each lvSerie In serieslist
 
             liIdx = liIdx + 1
@@ -663,13 +669,10 @@ Public MustInherit Class XmlDataReader
     End Sub
 
     ''' <summary>
-    ''' "C:\data\exr.xml" gives "exr". The path needs a dot after its last backslash, otherwise the
-    ''' length is negative and Substring throws.
+    ''' "C:\data\exr.xml" (or "/data/exr.xml") gives "exr".
     ''' </summary>
     Public Function GetFileName(filepath As String) As String
-        Dim prevChar As Integer = filepath.LastIndexOf("\")
-        Dim afterChar As Integer = filepath.LastIndexOf(".")
-        Return (filepath.Substring(prevChar + 1, afterChar - prevChar - 1))
+        Return System.IO.Path.GetFileNameWithoutExtension(filepath)
     End Function
 
     ''' <summary>

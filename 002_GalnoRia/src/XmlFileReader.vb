@@ -15,8 +15,10 @@ Public Class XmlFileReader
         Dim reader As XmlReader = Nothing
 
         If File.Exists(gzipFile) Then
-            Using fs As FileStream = File.OpenRead(gzipFile)
-                Using gzipStream As GZipStream = New GZipStream(fs, CompressionMode.Decompress)
+            ' The streams are not disposed here: the returned reader owns them (CloseInput) and the
+            ' caller closes it; without a match they are closed below.
+            Dim fs As FileStream = File.OpenRead(gzipFile)
+                Dim gzipStream As GZipStream = New GZipStream(fs, CompressionMode.Decompress)
                     Dim settings = New XmlReaderSettings With {
                             .IgnoreWhitespace = True,
                             .CloseInput = True
@@ -37,12 +39,12 @@ Public Class XmlFileReader
                             End If
                         End While
                     Catch ex As OperationCanceledException
+                        xReader.Close()
                         Throw ex
                     Catch ex As Exception
                         ' Ignore errors, eg if the XML file is not well formed.
                     End Try
-                End Using
-            End Using
+                    If reader Is Nothing Then xReader.Close()
         End If
         Return reader
     End Function

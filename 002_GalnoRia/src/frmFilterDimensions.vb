@@ -239,7 +239,7 @@ Public Class frmFilterDimensions
 
             ' Form is server/contentconstraint/agency/flow_CONSTRAINT/latest.
             Dim sUrl As String = msServerUrl & "/contentconstraint/" & msAgencyId & "/" & msDataFlowId & "_CONSTRAINT/latest"
-            Dim sTemp As String = SDMXWebServiceParser.DownloadData(Me, sUrl, sErrMsg, sDetail, "Getting cotent constraints " & sCode)
+            Dim sTemp As String = New SDMXWebServiceParser(msServerUrl, "", DataSourceCaseConvert.None, msAgencyId).DownloadData(Me, sUrl, sErrMsg, SDMXResourceType.Constraints, sDetail, "Getting cotent constraints " & sCode)
             If sTemp.Length > 0 Then
                 Dim xdocC As System.Xml.Linq.XDocument = System.Xml.Linq.XDocument.Parse(sTemp)
                 Dim queryCR = From itm2 In xdocC.Descendants
@@ -264,7 +264,7 @@ Public Class frmFilterDimensions
             ' Form is server/codelist/agency/codelist id.
             Dim sCodeListUrl As String = msServerUrl & "/codelist/" & sAgency & "/" & sCode
             Me.Cursor = Cursors.WaitCursor
-            Dim sCodeListXml As String = SDMXWebServiceParser.DownloadData(Me, sCodeListUrl, sErrMsg, sDetail, "Getting codelist " & sCode)
+            Dim sCodeListXml As String = New SDMXWebServiceParser(msServerUrl, "", DataSourceCaseConvert.None, msAgencyId).DownloadData(Me, sCodeListUrl, sErrMsg, SDMXResourceType.CodeList, sDetail, "Getting codelist " & sCode)
             If sCodeListXml.Length > 0 Then
                 Dim xdoc As System.Xml.Linq.XDocument = System.Xml.Linq.XDocument.Parse(sCodeListXml)
                 Dim queryCL = From itm2 In xdoc.Descendants

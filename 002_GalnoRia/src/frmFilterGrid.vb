@@ -223,7 +223,7 @@ Public Class frmFilterGrid
 
             Dim sUrl As String = msServerUrl + "/contentconstraint/" + msAgencyId + "/" + msDataFlowId + "_CONSTRAINT/latest"
 
-            Dim sConstraintDoc As String = SDMXWebServiceParser.DownloadData(Me, sUrl, sErr, sRet, "Getting cotent constraints " + sId)
+            Dim sConstraintDoc As String = New SDMXWebServiceParser(msServerUrl, "", DataSourceCaseConvert.None, msAgencyId).DownloadData(Me, sUrl, sErr, SDMXResourceType.Constraints, sRet, "Getting cotent constraints " + sId)
             ' A missing constraint document does not stop the click. sErr is cleared before it is
             ' reused for the codelist download.
             If sConstraintDoc.Length > 0 Then 'Valid constraint document
@@ -247,7 +247,7 @@ Public Class frmFilterGrid
             'Download the codelist from the web
             Dim codelistUrl As String = msServerUrl + "/codelist/" + sAgencyId + "/" + sId
             Me.Cursor = Cursors.WaitCursor
-            Dim sCodelistDoc As String = SDMXWebServiceParser.DownloadData(Me, codelistUrl, sErr, sRet, "Getting codelist " + sId)
+            Dim sCodelistDoc As String = New SDMXWebServiceParser(msServerUrl, "", DataSourceCaseConvert.None, msAgencyId).DownloadData(Me, codelistUrl, sErr, SDMXResourceType.CodeList, sRet, "Getting codelist " + sId)
             If sCodelistDoc.Length > 0 Then 'Valid codelist document
                 Dim xcl As XDocument = XDocument.Parse(sCodelistDoc)
                 Dim ie2 As IEnumerable(Of XElement) = From itm2 In xcl.Descendants Where itm2.Name.LocalName = "Codelists"

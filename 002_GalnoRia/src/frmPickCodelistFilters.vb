@@ -71,7 +71,7 @@ Public Class frmPickCodelistFilters
         ' Lets the wait cursor paint before the blocking GetDimensions1 call.
         Application.DoEvents()
 
-        mdimensList = parser.GetDimensions1(Me, mdsInfo.dsAgencyId, mdsInfo.dsDSDId, tableName, mDsdContents)
+        mdimensList = parser.GetDimensions1(Me, mdsInfo.dsAgencyId, mdsInfo.dsDSDId, tableName, mDsdContents, mdsInfo.dsId)
         If mdimensList.Count > 0 Then ' got dimensions successfully
 
             Dim loopTo As Integer = mdimensList.Count - 1

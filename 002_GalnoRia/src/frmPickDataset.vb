@@ -1,4 +1,4 @@
-Imports SDMXServerDatabase
+Imports GalnoRia.SDMXServerDatabase
 
 Public Class frmPickDataset
     Public mPrefs As SDMXPrefs

@@ -421,7 +421,7 @@ Public Class frmPickSeries
 
             Cursor = Cursors.WaitCursor
 
-            Dim strCodelistWebstring = SDMXWebServiceParser.DownloadData(mfrmParent, codeListItemsUrl, sProxyPort, sProxyURL, "Getting codelist " & dimensionId)
+            Dim strCodelistWebstring = parser.DownloadData(mfrmParent, codeListItemsUrl, sProxyPort, SDMXResourceType.CodeList, sProxyURL, "Getting codelist " & dimensionId)
 
             ' An empty download ends the whole loop, so later dimensions get no descriptions.
             If strCodelistWebstring.Length > 0 Then

@@ -206,8 +206,10 @@ Public Class frmWait
 
             Catch ex As WebException
 
-                '----- Close the response...
+                '----- Close the response... and report the failure, so the dialog returns No
                 Dim eResp As HttpWebResponse = CType(ex.Response, HttpWebResponse)
+                msErrorMsg = If(eResp Is Nothing, ex.Message, "Response was " & CInt(eResp.StatusCode).ToString())
+                If eResp IsNot Nothing Then eResp.Close()
 
             Finally
 

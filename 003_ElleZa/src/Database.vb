@@ -512,16 +512,18 @@ Public Class Database
         ' with D, plus T and BM, map to daily; W and F to weekly; Q and S to quarterly.
         If Len(sourceFreqInfo) > 0 Then
             If Left(sourceFreqInfo, 1) = "D" Or sourceFreqInfo = "T" Or sourceFreqInfo = "BM" Then
-                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_DAILY")
+                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_DAILY") : indxFreqName = "Daily"
             ElseIf sourceFreqInfo = "W" Or sourceFreqInfo = "F" Then
-                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_WEEKLY")
+                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_WEEKLY") : indxFreqName = "Weekly"
             ElseIf sourceFreqInfo = "M" Then
-                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_MONTHLY")
+                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_MONTHLY") : indxFreqName = "Monthly"
             ElseIf sourceFreqInfo = "Q" Or sourceFreqInfo = "S" Then
-                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_QUARTERLY")
+                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_QUARTERLY") : indxFreqName = "Quarterly"
             ElseIf sourceFreqInfo = "A" Then
-                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_YEARLY")
+                startDateStr = GetAttribute(attr, "INDX_HIST_START_DT_YEARLY") : indxFreqName = "Yearly"
             End If
+            ' The frequency of the field picked follows the date, as for INDX_FREQ below.
+            If Len(startDateStr) > 0 Then startDateStr = startDateStr & " " & indxFreqName
         End If
         ' Bloomberg provides the Index Frequency, so use it to pick the start date field
         If Len(startDateStr) = 0 Then
@@ -551,8 +553,8 @@ Public Class Database
                             startDateStr = "1880-01-01"
                         End If
                     End If
-                    startDateStr = startDateStr & " " & indxFreqName
                 End If
+                startDateStr = startDateStr & " " & indxFreqName
             End If
         End If
         ' Next, try the index history start date fields.
@@ -598,7 +600,13 @@ Public Class Database
 
             freqTokenPos = startDateStr.IndexOf(" ")
             If freqTokenPos = -1 Then
-                freqTokenPos = startDateStr.IndexOf("\t")
+                freqTokenPos = startDateStr.IndexOf(vbTab)
+            End If
+            ' A date with no frequency word (the first index start field found below INDX_FREQ)
+            ' leaves srcFreq empty.
+            If freqTokenPos = -1 Then
+                startDateStr = startDateStr & " "
+                freqTokenPos = Len(startDateStr) - 1
             End If
             sDate = Left(startDateStr, freqTokenPos)
             ' A dash after the first character means ISO yyyy-MM-dd. A date eight characters long,

@@ -141,7 +141,7 @@ Public Class DatabaseManager
     ''' its field is Nothing. If they were kept, a new session would go on using services from the
     ''' stopped one.
     ''' </summary>
-    Sub Close()
+    Sub Close() Implements IDatabaseManager.Close
         refService = Nothing
         instrumentService = Nothing
         fieldService = Nothing
@@ -401,7 +401,7 @@ Public Class DatabaseManager
                     newListArray(i) = listArray(i)
                 Next
             End If
-            newList.Add(listArray)
+            newList.Add(newListArray)
         Next
         Return newList
     End Function
@@ -617,7 +617,7 @@ Public Class DatabaseManager
         End If
         Return tickerName
     End Function
-    Sub AdjustSearchNamePattern(ByRef objectIdPattern As String)
+    Sub AdjustSearchNamePattern(ByRef objectIdPattern As String) Implements IDatabaseManager.AdjustSearchNamePattern
         Dim pos As Integer
         pos = 1
     End Sub
@@ -668,6 +668,8 @@ Public Class DatabaseManager
         Dim defaultFieldsWnd As defaultFieldsDialog
         Dim backup As Object
 
+        ' The dialog looks fields up on the terminal, so the session opens first, as OpenDb opens it.
+        OpenDb("None", OpenCreateMode.OpenExisting, ReadWriteMode.ReadOnly, server, username, password)
         defaultFieldsWnd = New defaultFieldsDialog(Me)
         ' The backup is taken before the dialog, which is handed this manager. Any result other
         ' than OK, including closing the window, restores the backup.

@@ -217,7 +217,11 @@ Public Class EiaParser
                 '
                 ' Set the cached category object start location
                 '
-                cachedCategoryInfo(categoryId).location = location
+                If cachedCategoryInfo(categoryId).location > 0 Then
+                    duplicateCategoryCount += 1
+                Else
+                    cachedCategoryInfo(categoryId).location = location
+                End If
                 categoryCount += 1
             Loop
         End If
@@ -557,6 +561,7 @@ Public Class EiaParser
         ' Stays -1 until the whole object has been read, so a failed read never leaves a count
         ' that matches partly filled buffers.
         seriesAttributeBufferCount = -1
+        seriesObsBufferCount = 0
         '
         attributeCount = 0
         Do
