@@ -67,8 +67,9 @@ Public Class SDMXOECDDbMgr
 
     Function OpenDb(databaseId As String, oc_mode As EViewsEdx.OpenCreateMode, rw_mode As EViewsEdx.ReadWriteMode, server As String, username As String, password As String) As EViewsEdx.IDatabase Implements EViewsEdx.IDatabaseManager.OpenDb
         ' Server, credentials and mode arguments are not used. Names are converted from lower
-        ' case, and databrowserUrl is passed for the data browser button.
-        Return New SDMXServerDatabase(databaseId, defaultServerUrl, allDataSetsUrl, DataSourceCaseConvert.Lower, DataEncodingType.None, Nothing, databrowserUrl)
+        ' case, replies are gzip (as OECDRepository reads them), and databrowserUrl is passed for
+        ' the data browser button.
+        Return New SDMXServerDatabase(databaseId, defaultServerUrl, allDataSetsUrl, DataSourceCaseConvert.Lower, DataEncodingType.Gzip, Nothing, databrowserUrl)
     End Function
 
     Function ProposeName(ByRef objectId As String, destFormat As EViewsEdx.DbFormat, destFreqInfo As String) As Boolean Implements EViewsEdx.IDatabaseManager.ProposeName

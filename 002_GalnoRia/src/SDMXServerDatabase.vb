@@ -37,7 +37,9 @@ Public Class SDMXServerDatabase
     End Sub
 
     Public Sub ReadObject(objectId As String, destFreqInfo As String, ByRef attr As Object, ByRef vals As Object, ByRef ids As Object) Implements IDatabase.ReadObject
-        If Not prefs.parser.ReadSeriesInFile(objectId, attr, vals, ids) Then
+        ' bNewSearch: each read fetches its own series; a reader cached by an earlier read or
+        ' search of the same dataset may not hold it (the download cache serves repeats).
+        If Not prefs.parser.ReadSeriesInFile(objectId, attr, vals, ids, True) Then
             Throw New COMException("", -2147220491)
         End If
     End Sub

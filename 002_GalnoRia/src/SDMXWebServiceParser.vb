@@ -712,10 +712,9 @@ Public Class SDMXWebServiceParser
             End If
 
             Dim fname As String = SDMXDownloader.DownloadFile(dataUrl, agencyName, SDMXResourceType.Dataset, errInf, Nothing, Nothing)
-            ' A failed download returns Nothing rather than an empty enumerator, and remaining
-            ' datasets are not tried.
+            ' A failed download (e.g. no data for this dataset) skips to the next dataset.
             If fname = "" Then
-                Return Nothing
+                Continue For
             End If
 
             Dim firstDataReader As XmlReader = Nothing
@@ -751,10 +750,11 @@ Public Class SDMXWebServiceParser
             firstDataReader.Close()
 
             Dim sdmxDataFileType2 As String = ""
-            ' seriesInfo is replaced on each pass, so the returned enumerator holds the series of
-            ' the last dataset processed. GetSeriesInformation also registers a reader in
-            ' sdmxDataReaders under the dataset id.
-            seriesInfo = GetSeriesInformation(-1, fname, sdmxDataFileType2, singleDataSet, searchExpression, Nothing)
+            ' The series of every dataset processed are collected. GetSeriesInformation also
+            ' registers a reader in sdmxDataReaders under the dataset id.
+            For Each found As DictionaryEntry In GetSeriesInformation(-1, fname, sdmxDataFileType2, singleDataSet, searchExpression, Nothing)
+                seriesInfo(found.Key) = found.Value
+            Next
             'seriesinfo is the hashtable containing all Dataset series.
             'The key is the ID, the object is the location path within the hashtable containing the ID
 

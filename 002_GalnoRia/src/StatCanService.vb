@@ -182,7 +182,7 @@ Public Class StatCanService
         Dim dsd As Object = GetDSD(dsdId)
         Dim lstDimensions As List(Of String) = New List(Of String)
         If String.IsNullOrEmpty(dsd) Then
-            Return Nothing
+            Return lstDimensions
         End If
         Dim allNodes As IEnumerable(Of XElement) = XDocument.Parse(dsd).Descendants()
         Dim oNodes As IEnumerable(Of XElement) = allNodes.Where(Function(x) x.Name.LocalName = "DimensionList")

@@ -249,7 +249,7 @@ Public Class ucSearchDatasets
                 TotalFoundLabel.Text = dv.Count & " datasets matching your search found"
                 ' Same page-count rule over the filtered rows. For example, 30 matches at 50 per
                 ' page give "1/1".
-                txtPaging.Text = String.Format("{0}/{1}", mCurrentPage, (dv.Count \ PageSize) + 1)
+                txtPaging.Text = String.Format("{0}/{1}", mCurrentPage, (dv.Count + PageSize - 1) \ PageSize)
             End If
         Else
             ' An empty box goes back to page 1 of the full list.
@@ -354,7 +354,7 @@ Public Class ucSearchDatasets
 
     Private Sub NextPage_Click(sender As Object, e As EventArgs) Handles NextPage.Click
         ' Next stops at the last page under the same page-count rule.
-        If mCurrentPage <> (DataSource.Rows.Count \ PageSize) + 1 Then
+        If mCurrentPage <> (DataSource.Rows.Count + PageSize - 1) \ PageSize Then
             mCurrentPage += 1
             datasetsGridView.DataSource = ShowData(mCurrentPage)
         End If
@@ -362,7 +362,7 @@ Public Class ucSearchDatasets
 
     Private Sub LastPage_Click(sender As Object, e As EventArgs) Handles LastPage.Click
         Dim current As Integer = mCurrentPage
-        mCurrentPage = (DataSource.Rows.Count \ PageSize) + 1
+        mCurrentPage = (DataSource.Rows.Count + PageSize - 1) \ PageSize
         If current <> mCurrentPage Then
             datasetsGridView.DataSource = ShowData(mCurrentPage)
         End If
@@ -412,9 +412,9 @@ Public Class ucSearchDatasets
         mdv = dv
 
         datasetsGridView.DataSource = dv
-        ' Page count is Rows.Count \ PageSize + 1. For example, 120 rows at 50 per page show as
+        ' Page count is Rows.Count / PageSize rounded up. For example, 120 rows at 50 per page show as
         ' "1/3".
-        txtPaging.Text = String.Format("{0}/{1}", pageNumber, (Me.DataSource.Rows.Count \ PageSize) + 1)
+        txtPaging.Text = String.Format("{0}/{1}", pageNumber, (Me.DataSource.Rows.Count + PageSize - 1) \ PageSize)
         ShowData = dtbData
     End Function
 

@@ -284,17 +284,18 @@ Public Class ServerDatabase
             ' No proxy is set on the request, so it uses WebRequest.DefaultWebProxy, which the
             ' manager's SetProxyServer may have replaced.
             wr.UseDefaultCredentials = True
-            Dim receiveStream As Stream = wr.GetResponse().GetResponseStream()
-            Dim headersIn As WebHeaderCollection = wr.GetResponse().Headers
+            Using response As WebResponse = wr.GetResponse()
+            Dim receiveStream As Stream = response.GetResponseStream()
+            Dim headersIn As WebHeaderCollection = response.Headers
 
             ' Only the first 16 characters are compared, so "application/json; charset=utf-8" also
             ' passes. The bulk manifest is plain text, so it passes False to skip this check. A
             ' non-JSON reply falls through to the Nothing/False exit.
-            If Left(wr.GetResponse().ContentType, 16) = "application/json" Or requireJsonContentType = False Then
+            If Left(response.ContentType, 16) = "application/json" Or requireJsonContentType = False Then
 
                 ' ContentLength is -1 when the server sends no length, for example with chunked
                 ' transfer. That case falls through to the growing buffer below.
-                Dim length As Long = wr.GetResponse().ContentLength
+                Dim length As Long = response.ContentLength
                 If length >= 0 Then
                     ' Have fixed length of data to collect
                     content = New Byte(CInt(length - 1)) {}
@@ -332,6 +333,7 @@ Public Class ServerDatabase
                 ReDim Preserve content(received - 1)
                 Return True
             End If
+            End Using
 
         Catch exc As WebException
             ' The user sees the network error here. The caller then throws its own COMException

@@ -26,7 +26,7 @@
 '     <flow id="DF_X" name="..." dsd="DSD_X"/>
 '     <series flow="DF_X" key="A.FR.GDP" start="2015" obs="1.5 2.1 NaN 2.4" attrs="UNIT_MULT=0;IDBANK=001"/>
 '   </sdmx>
-'   Periods follow the key's FREQ position: A 2015, Q 2015-Q1, M 2015-01 (S 2015-S1, D 2015-01-01).
+'   Periods follow the key's FREQ position: A 2015, Q or T 2015-Q1, M 2015-01 (S 2015-S1, D 2015-01-01).
 Imports System.IO.Compression
 
 Public Class SdmxCode
@@ -119,7 +119,7 @@ Public Class SdmxDataSet
     Public Shared Function Period(start As String, freq As String, n As Integer) As String
         Dim y = CInt(start.Substring(0, 4))
         Select Case freq
-            Case "Q"
+            Case "Q", "T"   ' T: quarterly (trimestriel)
                 Dim q = CInt(start.Substring(6)) - 1 + n
                 Return (y + q \ 4) & "-Q" & (q Mod 4 + 1)
             Case "S"

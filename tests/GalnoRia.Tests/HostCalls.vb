@@ -9,7 +9,8 @@ Public Class HostCalls
     ' Host name and version, build date and an empty option list; 002 has no version gate.
     Public Const ClientInfo As String = "EViews10.0 2020-01-01 ()"
     Public Shared ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "galnoria-tests")
-    Public Shared ReadOnly SdmxFolder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "sdmx")
+    ' data\files, not data\sdmx: the stand-in web services' data sets are copied to data\sdmx.
+    Public Shared ReadOnly SdmxFolder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "files")
 
     Shared Sub New()
         ' Emptied at the start of each run, so no cached download outlives it.
@@ -17,6 +18,24 @@ Public Class HostCalls
         Directory.CreateDirectory(Path.Combine(Home, ".config"))
         Environment.SetEnvironmentVariable("HOME", Home)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Home, ".config"))
+    End Sub
+
+    Private Shared webPort As Integer = 0
+
+    ''' <summary>
+    ''' Starts the stand-in web server (stubs/WebServices) once per run on a free port and redirects
+    ''' the services' hosts to it. Call it before opening a web database.
+    ''' </summary>
+    Public Shared Sub StartWebServices()
+        SyncLock GetType(HostCalls)
+            If webPort <> 0 Then Return
+            Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            l.Start()
+            webPort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+            l.Stop()
+            Call New WebServices.StubServer(webPort).Start()
+            WebServices.Redirect.Register(webPort)
+        End SyncLock
     End Sub
 
     ''' <summary>CreateObject(progId), GetAttributes(ClientInfo), OpenDb(dbId).</summary>
