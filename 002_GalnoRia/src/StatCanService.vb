@@ -76,7 +76,7 @@ Public Class StatCanService
                                 Continue For
                             End If
                             If subjectCode.Length > 2 Then
-                                FindParentInSubjects(subjectCode, rootSubject.Subjects(subjectCode.Substring(0, 2))).Tables.Add(d)
+                                FindParentInSubjects(subjectCode, rootSubject.Subjects(subjectCode.Substring(0, 2))).Subjects(subjectCode).Tables.Add(d)
                             Else
                                 ' A two-character code must match a top-level subject already
                                 ' loaded, or this throws. A cube listing the same code twice

@@ -614,6 +614,7 @@ Public Class DatabaseManager
         Else
             tickerName = objectId & " " & defaultKey
             securityName = objectId
+            yellowKeyName = defaultKey ' so the sector's static fields are asked for too
         End If
         Return tickerName
     End Function

@@ -99,7 +99,7 @@ Module Program
     Private Sub Browse()
         Dim attrNames As String = ""
         Dim control As Control = db.SearchByBrowser(Nothing, attrNames)
-        If control Is Nothing Then Throw New COMException("no browser")
+        If control Is Nothing Then ListSearch() : Exit Sub ' a modal browse dialog that stored a search
         Dim browserEvent = control.GetType().GetEvent("BrowserEvent")
         browserEvent.AddEventHandler(control, [Delegate].CreateDelegate(browserEvent.EventHandlerType, GetType(Program).GetMethod("OnBrowserEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)))
         Dim window As New Form With {.Text = "Browse " & attrNames, .Width = 900, .Height = 600}

@@ -1,28 +1,37 @@
 ''' <summary>
 ''' Drives modal dialogs as a user would: a timer runs each step once a visible form of the step's
-''' type is open. A step may press a button that opens another modal dialog; the timer goes on
-''' ticking inside that dialog's loop and runs the next step there. On a failing step or after
+''' type is open. A step may press a button that opens another modal dialog; a fresh timer then
+''' ticks inside that dialog's loop and runs the next step there. On a failing step or after
 ''' 20 s every open form is closed, so no modal loop is left waiting.
 ''' </summary>
 Public Class Driver
     Private ReadOnly steps As New Queue(Of KeyValuePair(Of Type, Action(Of Form)))
-    Private WithEvents ticker As New Timer With {.Interval = 50}
+    Private ticker As Timer
     Private ReadOnly watch As Stopwatch = Stopwatch.StartNew()
     Public Failure As Exception
 
     Public Function Upon(Of T As Form)(stepAction As Action(Of T)) As Driver
         steps.Enqueue(New KeyValuePair(Of Type, Action(Of Form))(GetType(T), Sub(f) stepAction(DirectCast(f, T))))
-        ticker.Start()
+        If ticker Is Nothing Then NewTicker()
         Return Me
     End Function
 
-    Private Sub Tick(sender As Object, e As EventArgs) Handles ticker.Tick
+    ''' <summary>A timer busy in a step does not tick again, so each step gets a fresh one.</summary>
+    Private Sub NewTicker()
+        If ticker IsNot Nothing Then ticker.Stop()
+        ticker = New Timer With {.Interval = 50}
+        AddHandler ticker.Tick, AddressOf Tick
+        ticker.Start()
+    End Sub
+
+    Private Sub Tick(sender As Object, e As EventArgs)
         If steps.Count = 0 Then ticker.Stop() : Return
         Dim nextStep = steps.Peek()
         Dim target = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.GetType Is nextStep.Key AndAlso f.Visible)
         If watch.Elapsed.TotalSeconds > 20 Then Abort(New TimeoutException("no " & nextStep.Key.Name & " appeared"))
         If target Is Nothing Then Return
         steps.Dequeue()
+        NewTicker()
         Try
             nextStep.Value.Invoke(target)
         Catch ex As Exception

@@ -136,7 +136,7 @@ Public Class ElleZaTests
     <InlineData("Q 2020-01-01 2020-12-31", "SPX Index", 4, "2020-03-31")>
     <InlineData("A 2019-01-01 2020-12-31", "SPX Index", 2, "2019-12-31")>
     Public Sub ReadsHistoryAtEachFrequency(freqInfo As String, id As String, count As Integer, firstDate As String)
-        Dim attr, vals, ids As Object
+        Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
         Open("None").ReadObject(id & " PX_LAST", freqInfo, attr, vals, ids)
         Dim daily = History(id, "PX_LAST")
         Assert.Equal(count, vals.Length)
@@ -149,7 +149,7 @@ Public Class ElleZaTests
 
     <Fact>
     Public Sub ReadsHistoryInTheBdhFormWithACurrencyOverride()
-        Dim attr, vals, ids As Object
+        Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
         Open("None").ReadObject("@BDH(""ibm us equity"",""px_open"",20201201,20201231,""DTS=S"",""CRNCY=EUR"")", "D5 2020-12-01 2020-12-31", attr, vals, ids)
         Dim opens = History("IBM US Equity", "PX_OPEN"), eurusd = History("EURUSD Curncy", "PX_LAST")
         Assert.Equal(22, vals.Length)
@@ -158,8 +158,8 @@ Public Class ElleZaTests
 
     <Fact>
     Public Sub ReadsIntradayBars()
-        Dim attr, vals, ids As Object
-        Open("Equity").ReadObject("IBM US PX_HIGH", "15MIN 2020-12-31 2021-01-01", attr, vals, ids)
+        Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
+        Open("Equity").ReadObject("IBM US Equity PX_HIGH", "15MIN 2020-12-31 2021-01-01", attr, vals, ids)
         ' bars from trades.txt: the highest price in each quarter hour that has trades
         Dim trades = File.ReadAllLines(Path.Combine(AppContext.BaseDirectory, "data", "localhost", "trades.txt")).Where(Function(l) l.StartsWith("2020")).Select(Function(l) l.Split(","c))
         Dim bars = trades.GroupBy(Function(t) Date.Parse(t(0)).Date.AddMinutes(Math.Floor(Date.Parse(t(0)).TimeOfDay.TotalMinutes / 15) * 15)).ToList()
@@ -186,9 +186,10 @@ Public Class ElleZaTests
             found.Add(id & "|" & attr)
         End While
         Assert.Equal({"IBM US Equity|Description=INTL BUSINESS MACHINES CORP", "IBM LN Equity|Description=INTL BUSINESS MACHINES CORP"}, found)
-        db.SearchByAttributes("s&p", "")
+        db.SearchByAttributes("ln", "")   ' the sector chosen in the dialog still filters
         Assert.True(db.SearchNext(id, attr))
-        Assert.Equal("SPX Index", id)
+        Assert.Equal("IBM LN Equity", id)
+        Assert.False(db.SearchNext(id, attr))
     End Sub
 
     <Fact>
@@ -197,7 +198,7 @@ Public Class ElleZaTests
             Sub(f)
                 C(f, "FieldSearchBox").Text = "price"
                 C(f, "searchButton").PerformClick()
-                Assert.Equal({"PX_LAST", "PX_OPEN", "PX_HIGH", "PX_LOW"}, C(f, "fieldList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToArray())
+                Assert.Equal({"PX_LAST", "PX_OPEN", "PX_HIGH", "PX_LOW"}, CType(C(f, "fieldList"), ListView).Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToArray())
                 Assert.Equal("Last price of the day.", C(f, "fieldList").Items(0).ToolTipText)
                 C(f, "FieldSearchBox").Text = "px_volume"   ' not listed, so the service is asked
                 C(f, "okButton").PerformClick()
@@ -221,7 +222,7 @@ Public Class ElleZaTests
                 C(b, "overrideBrowseButton").PerformClick()
             End Sub).Upon(Of ElleZa.overrideBrowseDialog)(
             Sub(o)
-                Assert.Equal({"CRNCY|Currency", "PRICING_SOURCE|Pricing Source"}, C(o, "overrideList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & "|" & i.SubItems(2).Text).ToArray())
+                Assert.Equal({"CRNCY|Currency", "PRICING_SOURCE|Pricing Source"}, CType(C(o, "overrideList"), ListView).Items.Cast(Of ListViewItem).Select(Function(i) i.Text & "|" & i.SubItems(2).Text).ToArray())
                 C(o, "overrideList").Items(0).Selected = True
                 C(o, "valueBox").Text = "EUR"
                 C(o, "setButton").PerformClick()
@@ -229,7 +230,7 @@ Public Class ElleZaTests
             End Sub).Upon(Of ElleZa.BrowseDialog)(Sub(b) C(b, "OKButton").PerformClick())
         db.SearchByBrowser(Nothing, "")
         drive.Check()
-        Dim id As String = Nothing, attr, vals, ids As Object
+        Dim id As String = Nothing, attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
         Assert.True(db.SearchNext(id, attr))
         Assert.Equal("IBM US Equity CAPCHG=Y CRNCY=EUR", id)
         db.ReadObject(id, "D5 2020-12-31 2020-12-31", attr, vals, ids)
@@ -290,17 +291,17 @@ Public Class ElleZaTests
 
     <Fact>
     Public Sub UnknownSecurityGivesADataError()
-        Dim attr, vals, ids As Object
+        Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
         Dim e = ComError(Sub() Open("Equity").ReadObject("XYZ US", "", attr, vals, ids))
         Assert.Equal(DataError, e.ErrorCode)
         Assert.Equal("Invalid Security XYZ US Equity", e.Message)
-        e = ComError(Sub() Open("Equity").ReadObject("IBM US PX_NONE", "", attr, vals, ids))
+        e = ComError(Sub() Open("Equity").ReadObject("IBM US Equity PX_NONE", "", attr, vals, ids))
         Assert.Equal("Invalid Field PX_NONE", e.Message)
     End Sub
 
     <Fact>
     Public Sub FieldThatIsNotHistoricalGivesItsReferenceValue()
-        Dim attr, vals, ids As Object
+        Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
         Dim db = Open("Equity")
         For i = 1 To 2   ' the second read knows the field is static and asks no history
             db.ReadObject("IBM US Equity NAME", "D5 2020-01-01 2020-12-31", attr, vals, ids)

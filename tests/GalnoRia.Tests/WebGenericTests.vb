@@ -17,24 +17,9 @@ Public Class WebGenericTests
     ''' <summary>ReadObject: (attributes, "period=value" lines).</summary>
     Private Shared Function Read(db As IDatabase, id As String, ByRef attr As Dictionary(Of String, Object)) As String()
         Dim a As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
-        Try
         db.ReadObject(id, "", a, vals, ids)
-        Catch ex As InvalidCastException
-            Console.Error.WriteLine("DBG3 " & ex.ToString())
-        End Try
-        Console.Error.WriteLine("DBG " & TypeName(a) & " " & TypeName(vals) & " " & TypeName(ids))
-        Try
         attr = HostCalls.ToDictionary(a)
-        Catch ex As Exception
-            Console.Error.WriteLine("DBG " & ex.ToString())
-            For i = 0 To a.GetUpperBound(0) : Console.Error.WriteLine("DBG " & TypeName(a(i, 0)) & "=" & TypeName(a(i, 1))) : Next
-        End Try
-        Try
-        Return Enumerable.Range(0, CType(ids, Array).Length).Select(Function(i) ids(i) & "=" & CDbl(vals(i))).ToArray()
-        Catch ex As Exception
-            Console.Error.WriteLine("DBG2 " & ex.ToString())
-            For i = 0 To UBound(ids) : Console.Error.WriteLine("DBG2 " & TypeName(ids(i)) & "=" & TypeName(vals(i)) & " " & CStr(ids(i))) : Next
-        End Try
+        Return Enumerable.Range(0, CType(ids, Array).Length).Select(Function(i) CStr(ids(i)) & "=" & CStr(CDbl(vals(i)))).ToArray()
     End Function
 
     Private Shared Function ErrorOf(job As Action) As Integer
@@ -65,12 +50,12 @@ Public Class WebGenericTests
     End Sub
 
     <Theory>
-    <InlineData("IMF", "IMF", "DS-IFS__s3@startPeriod=2023", "2023Q1=127.1|2023Q2=129.7", "GB | PCPI_IX")>
+    <InlineData("IMF", "IMF", "DS-IFS__s1@startPeriod=2023", "2023Q1=127.1|2023Q2=129.7", "GB | PCPI_IX")>
     <InlineData("UN", "UN", "DF_UNDATA_POP__s3@startPeriod=2021", "2021=332|2022=333.3", "USA | POP")>
     <InlineData("ABS", "ABS", "LF__s2@startPeriod=2023-11", "2023-11=4|2023-12=3.8", "M13 | 1 | AUS")>
     <InlineData("BBK", "Deutsche Bundesbank", "BBXE1__s2@startPeriod=2023-05", "2023-05=149.33|2023-06=157.16", "JPY | EUR | EA")>
-    <InlineData("Insee", "Insee", "IPC-2015__s3@endPeriod=2022-Q2", "2022Q1=650.1|2022Q2=657.3", "PIB | VALEUR")>
-    Public Sub ReadByIndex(mgr As String, dbId As String, id As String, expected As String, description As String)
+    <InlineData("Insee", "Insee", "IPC-2015__s3@startPeriod=2023-Q2", "2023Q2=681", "PIB | VALEUR")>
+    Public Sub ReadByIndexAmongTheSeriesWithDataInThePeriod(mgr As String, dbId As String, id As String, expected As String, description As String)
         Dim attr As Dictionary(Of String, Object) = Nothing
         Assert.Equal(expected, String.Join("|", Read(Open(mgr, dbId), id, attr)))
         Assert.Equal(description, attr("description"))
@@ -174,10 +159,11 @@ Public Class WebGenericTests
             Dim list = browser.Controls.OfType(Of ucSearchDatasets)().Single()
             list.PageSize = 3
             Dim grid = Find(Of DataGridView)(list, "datasetsGridView")
-            Pump(Function() grid.Rows.Count > 0)
-            Assert.Equal({"4 datasets found", "1/2", "3"}, {Find(Of Label)(list, "TotalFoundLabel").Text, Find(Of TextBox)(list, "txtPaging").Text, grid.Rows.Count.ToString()})
+            Dim rows = Function() grid.Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow).ToString()
+            Pump(Function() rows() <> "0")
+            Assert.Equal({"4 datasets found", "1/2", "3"}, {Find(Of Label)(list, "TotalFoundLabel").Text, Find(Of TextBox)(list, "txtPaging").Text, rows()})
             Find(Of Button)(list, "NextPage").PerformClick()
-            Assert.Equal({"2/2", "1"}, {Find(Of TextBox)(list, "txtPaging").Text, grid.Rows.Count.ToString()})
+            Assert.Equal({"2/2", "1"}, {Find(Of TextBox)(list, "txtPaging").Text, rows()})
             Find(Of TextBox)(list, "filterTextBox").Text = "popul"
             Assert.Equal("DF_UNDATA_POP", grid.Rows(0).Cells(0).Value)
             grid.Rows(0).Selected = True
@@ -194,7 +180,7 @@ Public Class WebGenericTests
             Find(Of Button)(dlg, "btnSave").PerformClick()
             Find(Of Button)(series, "btnGetSeries").PerformClick()
             Assert.Equal(".FRA+DEU.", series.mDimensFilters)
-            Find(Of Button)(series, "btnOpen").PerformClick()
+            Find(Of Button)(Find(Of Control)(series, "flpButtons"), "btnOpen").PerformClick()   ' not a ucDimension's btnOpen
         End Using
         Assert.Equal({"HideDbWin", "UserControlSize", "PreviewSelected"}, events.Take(3).ToArray())
         Assert.Equal({"df_undata_pop__FREQ=A.REF_AREA=DEU.SERIES=POP 2018=82.9 2019=83.1 2020=83.2 2021=83.2 2022=83.8",

@@ -189,10 +189,11 @@ Public Class WebTreeTests
                      series = Find(Of ucSearchSeries)(browser, "ucSearchSeries")
                      Return series IsNot Nothing AndAlso series.mdimensList IsNot Nothing
                  End Function)
-            Find(Of Button)(series, "btnGetSeries").PerformClick()
+            Dim buttons = Find(Of Control)(series, "flpButtons")
+            Find(Of Button)(buttons, "btnGetSeries").PerformClick()
             Dim grid = Find(Of DataGridView)(series, "dgvSeries")
             Assert.Equal(seriesCount, grid.Rows.Count)
-            Find(Of Button)(series, "btnOpen").PerformClick()
+            Find(Of Button)(buttons, "btnOpen").PerformClick()
         End Using
         Assert.Equal(MessageId.HideDbWin, events(0))
         Assert.Contains(MessageId.PreviewSelected, events)
