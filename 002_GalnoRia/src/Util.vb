@@ -345,9 +345,10 @@ Public Class Util
         'If it returns false, unable to match.
         For Each search As DictionaryEntry In searchDims
             Dim seriesValue = seriesDims(search.Key)
-            ' Keys are looked up case-sensitively, while values are compared ignoring case. A
+            ' Keys are looked up case-sensitively, while values are compared ignoring case; a
+            ' searched value may list alternatives ("FRA+DEU" or "FRA,DEU", as sent in the key). A
             ' search table with no entries matches every series.
-            If seriesValue Is Nothing OrElse Not seriesValue.ToString.ToUpper.Equals(search.Value.ToString.ToUpper) Then
+            If seriesValue Is Nothing OrElse Not search.Value.ToString.ToUpper.Split("+"c, ","c).Contains(seriesValue.ToString.ToUpper) Then
                 Return False
             End If
         Next

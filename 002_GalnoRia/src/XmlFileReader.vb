@@ -18,7 +18,7 @@ Public Class XmlFileReader
             ' The streams are not disposed here: the returned reader owns them (CloseInput) and the
             ' caller closes it; without a match they are closed below.
             Dim fs As FileStream = File.OpenRead(gzipFile)
-                Dim gzipStream As GZipStream = New GZipStream(fs, CompressionMode.Decompress)
+            Dim gzipStream As GZipStream = New GZipStream(fs, CompressionMode.Decompress)
                     Dim settings = New XmlReaderSettings With {
                             .IgnoreWhitespace = True,
                             .CloseInput = True

@@ -273,7 +273,8 @@ Public Class ucSearchDatasets
     End Function
 
     Private Sub filterTextBox_Click(sender As Object, e As EventArgs) Handles filterTextBox.Click
-        ' Each click clears the box. The text it held becomes the value TextChanged ignores.
+        ' The first click clears the grey placeholder; later clicks leave the user's text alone.
+        If filterTextBox.ForeColor <> Color.Gray Then Return
         grayedText = filterTextBox.Text
         filterTextBox.Text = ""
         filterTextBox.ForeColor = Color.Black

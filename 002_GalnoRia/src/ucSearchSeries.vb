@@ -107,9 +107,10 @@ Public Class ucSearchSeries
         Dim dlg As New frmDimensionFilter(dimId, dimName, dimPosition)
         If dcl.cl IsNot Nothing Then
             For Each aCode As XElement In dcl.cl.Descendants.Where(Function(x) x.Name.LocalName = "Code")
-                Dim sVal As String = Util.myCAttStr(aCode.Attribute("id"))
+                ' SDMX 2.1 codes: @id and Name; 2.0 codes (IMF): @value and Description.
+                Dim sVal As String = Util.myCAttStr(If(aCode.Attribute("id"), aCode.Attribute("value")))
                 ' As frmDimensionOptions: "Euro (EUR)", or the id alone when it is the name.
-                Dim sText As String = Util.GetSubName(aCode, sVal, "en", "Name")
+                Dim sText As String = Util.GetSubName(aCode, sVal, "en", If(aCode.Attribute("id") Is Nothing, "Description", "Name"))
                 If Not sText.Equals(sVal) Then sText = sText & " (" & sVal & ")"
                 If lsConstraints.Count = 0 OrElse lsConstraints.Contains(sVal) Then
                     dlg.filterIds.Add(sVal)

@@ -176,7 +176,6 @@ Public MustInherit Class SdmxService
     End Property
 
     Public Overridable Function Answer(host As String, path As String, query As NameValueCollection) As Reply Implements IService.Answer
-        Console.WriteLine("TMPLOG " & host & path & "?" & query.ToString()) 'TMPLOG
         If Not path.StartsWith(BasePath & "/", StringComparison.OrdinalIgnoreCase) Then Return ErrorReply(404, 100, "No service at " & path)
         Dim rest = path.Substring(BasePath.Length)
         Dim structural = StructurePath <> "" AndAlso rest.StartsWith(StructurePath & "/", StringComparison.OrdinalIgnoreCase)

@@ -100,8 +100,10 @@ Public Class WebGenericTests
         Assert.Equal("2016=3469.9", Read(db, "DF_UNDATA_NA__SERIES=GDP_USD.REF_AREA=DEU.FREQ=A", attr)(0))
         Assert.Equal("2022Q1=-0.5", Read(db, "DF_UNDATA_NA__Q", attr)(0))
         Assert.Equal({"2019=328.3", "2020=331.5"}, Read(db, "DF_UNDATA_POP__A.USA.POP@startPeriod=2019.endPeriod=2020", attr))
-        ' a positional wildcard search, then a read of the third hit by position
+        ' positional and named searches, then a read by position
         Assert.Equal(3, HostCalls.Search(db, "DF_UNDATA_POP__A.*").Count)
+        Assert.Equal(2, HostCalls.Search(db, "DF_UNDATA_POP__REF_AREA=FRA,DEU").Count)      ' alternatives, sent as FRA+DEU
+        Assert.Equal(2, HostCalls.Search(db, "DF_UNDATA_POP__A.FRA+USA.POP").Count)
         Assert.Equal("2018=66.9", Read(db, "DF_UNDATA_POP__s1", attr)(0))
     End Sub
 
@@ -146,9 +148,13 @@ Public Class WebGenericTests
         Assert.True(done())
     End Sub
 
-    <Fact>
-    Public Sub BrowseFromTheDatasetListToASelectionTheHostReads()
-        browseDb = Open("UN", "UN")
+    <Theory>
+    <InlineData("UN", "4 datasets found|1/2|3", "2/2|1", "popul", "DF_UNDATA_POP", "France (FRA)|Germany (DEU)", ".FRA+DEU.",
+        "df_undata_pop__FREQ=A.REF_AREA=DEU.SERIES=POP 2018=82.9 2019=83.1 2020=83.2 2021=83.2 2022=83.8 / df_undata_pop__FREQ=A.REF_AREA=FRA.SERIES=POP 2018=66.9 2019=67.2 2020=67.4 2021=67.6 2022=67.8")>
+    <InlineData("IMF", "2 datasets found|1/1|2", "1/1|2", "IFS", "DS-IFS", "United States (US)", ".US.",
+        "ds-ifs__FREQ=A.INDICATOR=NGDP_XDC.REF_AREA=US 2018=20533.1 2019=21381 2020=21060.5 2021=23315.1 2022=25744.1")>
+    Public Sub BrowseFromTheDatasetListToASelectionTheHostReads(db As String, listed As String, nextPage As String, filter As String, dataset As String, areas As String, key As String, expected As String)
+        browseDb = Open(db, db)
         Dim attrNames As String = Nothing
         Dim browser = CType(browseDb.SearchByBrowser(Nothing, attrNames), BrowseControl)
         AddHandler browser.BrowserEvent, AddressOf OnBrowserEvent
@@ -160,30 +166,34 @@ Public Class WebGenericTests
             list.PageSize = 3
             Dim grid = Find(Of DataGridView)(list, "datasetsGridView")
             Dim rows = Function() grid.Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow).ToString()
-            Pump(Function() rows() <> "0")
-            Assert.Equal({"4 datasets found", "1/2", "3"}, {Find(Of Label)(list, "TotalFoundLabel").Text, Find(Of TextBox)(list, "txtPaging").Text, rows()})
+            Pump(Function() rows() <> "0")   ' the list arrives through the modal wait dialog
+            Assert.Equal(listed, Find(Of Label)(list, "TotalFoundLabel").Text & "|" & Find(Of TextBox)(list, "txtPaging").Text & "|" & rows())
             Find(Of Button)(list, "NextPage").PerformClick()
-            Assert.Equal({"2/2", "1"}, {Find(Of TextBox)(list, "txtPaging").Text, rows()})
-            Find(Of TextBox)(list, "filterTextBox").Text = "popul"
-            Assert.Equal("DF_UNDATA_POP", grid.Rows(0).Cells(0).Value)
+            Assert.Equal(nextPage, Find(Of TextBox)(list, "txtPaging").Text & "|" & rows())
+            Dim box = Find(Of TextBox)(list, "filterTextBox"), click = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            click.Invoke(box, {EventArgs.Empty})   ' clears the placeholder
+            box.Text = filter
+            click.Invoke(box, {EventArgs.Empty})   ' keeps the user's text
+            Assert.Equal(filter, box.Text)
+            Assert.Equal(dataset, grid.Rows(0).Cells(0).Value)
             grid.Rows(0).Selected = True
             Find(Of Button)(list, "btnNext").PerformClick()
 
             Dim series = CType(browser.Controls.Find("ucSearchSeries", True).Single(), ucSearchSeries)
             Pump(Function() series.mdimensList IsNot Nothing)
-            ' the user ticks France and Germany under REF_AREA (position 2) and saves
+            ' the user ticks areas under REF_AREA (position 2) and saves
             Dim dlg = series.CreateFilterDialog("REF_AREA", "Reference area", 1)
             dlg.Show()
             Dim codes = Find(Of CheckedListBox)(dlg, "chckdListBox")
-            codes.SetItemChecked(codes.Items.IndexOf("France (FRA)"), True)
-            codes.SetItemChecked(codes.Items.IndexOf("Germany (DEU)"), True)
+            For Each area In areas.Split("|"c)
+                codes.SetItemChecked(codes.Items.IndexOf(area), True)
+            Next
             Find(Of Button)(dlg, "btnSave").PerformClick()
             Find(Of Button)(series, "btnGetSeries").PerformClick()
-            Assert.Equal(".FRA+DEU.", series.mDimensFilters)
+            Assert.Equal(key, series.mDimensFilters)
             Find(Of Button)(Find(Of Control)(series, "flpButtons"), "btnOpen").PerformClick()   ' not a ucDimension's btnOpen
         End Using
         Assert.Equal({"HideDbWin", "UserControlSize", "PreviewSelected"}, events.Take(3).ToArray())
-        Assert.Equal({"df_undata_pop__FREQ=A.REF_AREA=DEU.SERIES=POP 2018=82.9 2019=83.1 2020=83.2 2021=83.2 2022=83.8",
-                      "df_undata_pop__FREQ=A.REF_AREA=FRA.SERIES=POP 2018=66.9 2019=67.2 2020=67.4 2021=67.6 2022=67.8"}, selection.OrderBy(Function(s) s).ToArray())
+        Assert.Equal(expected, String.Join(" / ", selection.OrderBy(Function(s) s)))
     End Sub
 End Class
