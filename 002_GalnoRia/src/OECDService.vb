@@ -683,7 +683,8 @@ Public Class OECDService
 
             Next
 
-            Await Task.WhenAll(tasks)
+            ' Not resumed on the caller's context: GetDimensions1 waits on .Result from the UI thread.
+            Await Task.WhenAll(tasks).ConfigureAwait(False)
         Else
             If enableLegacysearch Then
                 Dim legacyService As New OECDLegacyService(New OECDLegacyRepository("http://stats.oecd.org/restsdmx/sdmx.ashx"))

@@ -147,17 +147,21 @@ Public Class WebTreeTests
         Return current
     End Function
 
+    Private Shared Sub Mouse(grid As Control, handler As String, e As MouseEventArgs)
+        grid.GetType().GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, {e})
+    End Sub
+
     Private Shared Sub Click(tree As TreeView, n As TreeNode)
         GetType(TreeView).GetMethod("OnNodeMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
             Invoke(tree, {New TreeNodeMouseClickEventArgs(n, MouseButtons.Left, 1, 0, 0)})
     End Sub
 
     <Theory>
-    <InlineData("GalnoRiaECB.DatabaseManager", "ECB", "Economic concepts/Exchange rates", "Exchange Rates (EXR)", 4)>
-    <InlineData("GalnoRiaEurostat.DatabaseManager", "Eurostat", "Economy and finance (economy)/National accounts (ESA 2010) (na10)", "Gross domestic product (GDP) and main components (nama_10_gdp)", 3)>
-    <InlineData("GalnoRiaOECD.DatabaseManager", "OECD", "Topic/Economy/National accounts", "Quarterly GDP and components (DSD_NAMAIN1@DF_QNA)", 3)>
-    <InlineData("GalnoRiaStatCan.DatabaseManager", "StatCan", "Labour/Employment and unemployment", "Labour force characteristics by province, monthly (14100287)", 2)>
-    Public Sub BrowseFromTheTreeToASelectionTheHostReads(progId As String, dbId As String, category As String, dataset As String, seriesCount As Integer)
+    <InlineData("GalnoRiaECB.DatabaseManager", "ECB", "Economic concepts/Exchange rates", "Exchange Rates (EXR)", 4, "btnOpen")>
+    <InlineData("GalnoRiaEurostat.DatabaseManager", "Eurostat", "Economy and finance (economy)/National accounts (ESA 2010) (na10)", "Gross domestic product (GDP) and main components (nama_10_gdp)", 3, "btnCopy")>
+    <InlineData("GalnoRiaOECD.DatabaseManager", "OECD", "Topic/Economy/National accounts", "Quarterly GDP and components (DSD_NAMAIN1@DF_QNA)", 3, "drag")>
+    <InlineData("GalnoRiaStatCan.DatabaseManager", "StatCan", "Labour/Employment and unemployment", "Labour force characteristics by province, monthly (14100287)", 2, "btnCopy")>
+    Public Sub BrowseFromTheTreeToASelectionTheHostReads(progId As String, dbId As String, category As String, dataset As String, seriesCount As Integer, button As String)
         Dim db = Open(progId, dbId)
         Dim attrNames As String = Nothing
         Dim browser As BrowseControl = db.SearchByBrowser(Nothing, attrNames)
@@ -165,7 +169,8 @@ Public Class WebTreeTests
         Dim selected As New Dictionary(Of String, Dictionary(Of String, Object))
         AddHandler browser.BrowserEvent, Sub(id As MessageId, args As Object, ByRef result As Object)
                                              events.Add(id)
-                                             If id = MessageId.PreviewSelected Then
+                                             If id = MessageId.DragSelected Then result = New Byte() {1}
+                                             If id = MessageId.PreviewSelected OrElse id = MessageId.CopySelected OrElse id = MessageId.DragSelected Then
                                                  Dim sid As String = Nothing, attr As Object = Nothing
                                                  While db.SearchNext(sid, attr)
                                                      selected.Add(sid, HostCalls.ToDictionary(attr))
@@ -193,10 +198,17 @@ Public Class WebTreeTests
             Find(Of Button)(buttons, "btnGetSeries").PerformClick()
             Dim grid = Find(Of DataGridView)(series, "dgvSeries")
             Assert.Equal(seriesCount, grid.Rows.Count)
-            Find(Of Button)(buttons, "btnOpen").PerformClick()
+            ' Open, Copy or a drag out of the grid hands the ticked series (all of them) to the host.
+            If button = "drag" Then
+                Dim cell = grid.GetCellDisplayRectangle(1, 0, False)
+                Mouse(grid, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, cell.X + 2, cell.Y + 2, 0))
+                Mouse(grid, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, cell.X + 40, cell.Y + 40, 0))
+            Else
+                Find(Of Button)(buttons, button).PerformClick()
+            End If
         End Using
         Assert.Equal(MessageId.HideDbWin, events(0))
-        Assert.Contains(MessageId.PreviewSelected, events)
+        Assert.Contains(If(button = "btnOpen", MessageId.PreviewSelected, If(button = "btnCopy", MessageId.CopySelected, MessageId.DragSelected)), events)
         Assert.Equal(seriesCount, selected.Count)
         ' The host reads a selected series.
         Dim ids As Object = Nothing, vals As Object = Nothing
