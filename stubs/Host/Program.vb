@@ -55,8 +55,8 @@ Module Program
             End Select
             manager.Close()
             Return 0
-        Catch ex As COMException
-            Console.WriteLine("error 0x" & ex.ErrorCode.ToString("X8") & ": " & ex.Message)
+        Catch ex As Exception ' under COM every exception reaches the host as a failed call with its HRESULT
+            Console.WriteLine("error 0x" & ex.HResult.ToString("X8") & ": " & ex.Message)
             Return 1
         End Try
     End Function
