@@ -403,12 +403,12 @@ Public Class SDMXWebServiceParser
                 s(lastIndex) = s(i)
             End If
         Next
-        ReDim Preserve s(lastIndex)
+        ReDim Preserve s(Math.Max(lastIndex, 0)) ' an empty expression keeps s(0) = ""
 
         ' The dataset id is used directly only when there is a key part and neither the dataset
         ' nor the key has a wildcard. Otherwise the full dataflow list is downloaded and matched
         ' against s(0).
-        If s.Length > 1 And Not s(0).Contains("*") AndAlso Not s(1).Contains("*") Then
+        If s.Length > 1 AndAlso Not s(0).Contains("*") AndAlso Not s(1).Contains("*") Then
             dsetSearch = s(0)
             datasets.Add(dsetSearch)
 
@@ -606,18 +606,21 @@ Public Class SDMXWebServiceParser
 
                     ' Positional key: the i-th dot part of s(1) is paired with the i-th DSD
                     ' dimension. For dims {FREQ, CURRENCY} and "EXR__M.USD", searchExpression
-                    ' becomes "EXR__FREQ=M.CURRENCY=USD". Missing or empty dot parts are open ("*"),
-                    ' so "EXR__M" and "EXR__*" select every series with FREQ M, or every series.
+                    ' becomes "EXR__CURRENCY=USD.FREQ=M": the pairs go in ascending order, as
+                    ' BuildSeriesKeyFromAttributes keys the hits. Missing or empty dot parts are
+                    ' open ("*"), so "EXR__M" and "EXR__*" select every series with FREQ M, or every series.
                     searchExpression = s(0) + "__"
                     Dim i1 As Integer
                     Dim keyParts() As String = If(s.Length > 1, s(1), "").Split(".")
+                    Dim pairs As New List(Of String)
                     For i1 = 0 To dimsCol.Count - 1
                         dimServerName = dimsCol.Item(i1).ToString()
                         serverDimValue = If(i1 < keyParts.Length AndAlso keyParts(i1) <> "", keyParts(i1), "*")
-                        searchExpression += dimServerName + "=" + serverDimValue + "."
+                        pairs.Add((dimServerName + "=" + serverDimValue).ToUpper())
                     Next
+                    pairs.Sort(StringComparer.Ordinal)
 
-                    searchExpression = searchExpression.TrimEnd(".").ToUpper()
+                    searchExpression = (searchExpression + String.Join(".", pairs)).ToUpper()
 
                     selectionString = If(s.Length > 1, s(1), "").ToUpper
                 Else

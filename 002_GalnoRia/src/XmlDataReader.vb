@@ -344,6 +344,7 @@ Public MustInherit Class XmlDataReader
         End If
 
         If serieslist Is Nothing Then Return Nothing
+        Dim looseMatch As XElement = Nothing
         For Each ser In serieslist
             loAtt = New Hashtable
             ReadObjectAttributes(ser, loAtt, True)
@@ -367,13 +368,13 @@ Public MustInherit Class XmlDataReader
                     Else
                         ' The last dot-separated part is dropped, so "freq=m.ref_area=de" is tried
                         ' as "freq=m". A key with no dot, or one starting with a dot, is not tried
-                        ' this way.
+                        ' this way. The first such series is taken only when no series matches the key.
                         liInstr = vsKey.LastIndexOf(".")
                         If liInstr > 0 Then
                             lsExpr = ""
                             lsExpr = vsKey.Substring(0, liInstr)
-                            If lsKey.Contains(lsExpr) Then
-                                Return ser
+                            If lsKey.Contains(lsExpr) AndAlso looseMatch Is Nothing Then
+                                looseMatch = ser
                             End If
                         End If
                     End If
@@ -390,8 +391,8 @@ Public MustInherit Class XmlDataReader
                     If liInstr > 0 Then
                         lsExpr = ""
                         lsExpr = vsKey.Substring(0, liInstr)
-                        If lsKey.Contains(lsExpr) Then
-                            Return ser
+                        If lsKey.Contains(lsExpr) AndAlso looseMatch Is Nothing Then
+                            looseMatch = ser
                         End If
                     End If
                 End If
@@ -400,7 +401,7 @@ Public MustInherit Class XmlDataReader
 
         Next ser
 
-        Return Nothing
+        Return looseMatch
     End Function
 
     Public Overridable Function BuildSeriesKeyFromAttributes(ByRef rseriesAtt As Hashtable, Optional ByRef seriesAttrFromDsd As List(Of String) = Nothing) As String

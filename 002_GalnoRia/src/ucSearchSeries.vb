@@ -118,14 +118,21 @@ Public Class ucSearchSeries
                     dlg.checkedItems.Add(saved IsNot Nothing AndAlso saved.filteredIs.Contains(sVal))
                 End If
             Next
+        Else
+            ' A dimension without a codelist offers the codes its constraint lists.
+            For Each sVal As String In lsConstraints
+                dlg.filterIds.Add(sVal)
+                dlg.originalItems.Add(sVal)
+                dlg.checkedItems.Add(saved IsNot Nothing AndAlso saved.filteredIs.Contains(sVal))
+            Next
         End If
         AddHandler dlg.SaveFilters, AddressOf SaveDimensionFilters
         Return dlg
     End Function
 
     ''' <summary>
-    ''' Fetches the constraint and the codelist of a dimension whose DSD came without codelists,
-    ''' with the URLs and job of frmDimensionOptions.
+    ''' Fetches the constraint and, where the dimension names one, the codelist of a dimension that
+    ''' came without codes, with the URLs and job of frmDimensionOptions.
     ''' </summary>
     Private Sub GetCodelist(dcl As DimCodeList)
         Dim sCodelistId As String = ""
@@ -140,7 +147,7 @@ Public Class ucSearchSeries
         Next
         Dim lsList As New List(Of String)
         lsList.Add(mPrefs.ServerURL & "/contentconstraint/" & mdsInfo.dsAgencyId & "/" & mdsInfo.dsId & "_CONSTRAINT/latest")
-        lsList.Add(mPrefs.ServerURL & "/codelist/" & sAgencyId & "/" & sCodelistId)
+        If sCodelistId <> "" Then lsList.Add(mPrefs.ServerURL & "/codelist/" & sAgencyId & "/" & sCodelistId)
         Me.Cursor = Cursors.WaitCursor
         Dim job As IJob = New jobDownloadFiltersInfo(dcl, lsList.Count, "Getting codelist " & sCodelistId, lsList)
         job.DownloadTask(Nothing)

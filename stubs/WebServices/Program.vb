@@ -11,6 +11,7 @@ Public Class Reply
     Public Status As Integer = 200
     Public ContentType As String = "application/json"
     Public Body As Byte()
+    Public ContentEncoding As String ' "gzip" for a compressed body, sent as Content-Encoding
 
     Public Sub New(status As Integer, contentType As String, body As Byte())
         Me.Status = status
@@ -86,6 +87,7 @@ Public Class StubServer
         Try
             context.Response.StatusCode = reply.Status
             context.Response.ContentType = reply.ContentType
+            If reply.ContentEncoding IsNot Nothing Then context.Response.AddHeader("Content-Encoding", reply.ContentEncoding)
             context.Response.ContentLength64 = reply.Body.Length
             context.Response.OutputStream.Write(reply.Body, 0, reply.Body.Length)
             context.Response.Close()

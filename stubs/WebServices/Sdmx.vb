@@ -22,7 +22,7 @@
 ' Data file (data/sdmx/<name>.xml):
 '   <sdmx agency="AG" version="1.0" prepared="2024-01-31T00:00:00">
 '     <codelist id="CL_FREQ" name="Frequency"><code id="A" name="Annual"/>...</codelist>
-'     <dsd id="DSD_X" name="..."><dim id="FREQ" name="Frequency" codelist="CL_FREQ"/>...</dsd>
+'     <dsd id="DSD_X" name="..."><dim id="FREQ" name="Frequency" codelist="CL_FREQ"/>...</dsd>   (a dim without codelist is text)
 '     <flow id="DF_X" name="..." dsd="DSD_X"/>
 '     <series flow="DF_X" key="A.FR.GDP" start="2015" obs="1.5 2.1 NaN 2.4" attrs="UNIT_MULT=0;IDBANK=001"/>
 '   </sdmx>
@@ -321,7 +321,7 @@ Public MustInherit Class SdmxService
         concepts.Add(New KeyValuePair(Of String, String)("OBS_VALUE", "Observation value"))
         Dim pos = 0
         Return StructureMessage(
-            New XElement(Str + "Codelists", dsd.Dims.Select(Function(m) CodelistElement(Data.Codelists.Find(Function(c) c.Id = m.Codelist)))),
+            New XElement(Str + "Codelists", dsd.Dims.Where(Function(m) m.Codelist IsNot Nothing).Select(Function(m) CodelistElement(Data.Codelists.Find(Function(c) c.Id = m.Codelist)))),
             New XElement(Str + "Concepts", New XElement(Str + "ConceptScheme", New XAttribute("id", cs), New XAttribute("urn", Urn("conceptscheme.ConceptScheme", cs)),
                 New XAttribute("isExternalReference", "false"), New XAttribute("agencyID", Data.Agency), New XAttribute("version", Data.Version), Name("Concepts of " & dsd.Name),
                 concepts.Select(Function(c) New XElement(Str + "Concept", New XAttribute("id", c.Key), New XAttribute("urn", Urn("conceptscheme.Concept", cs) & "." & c.Key), Name(c.Value))))),
@@ -333,7 +333,8 @@ Public MustInherit Class SdmxService
                                             pos += 1
                                             Return New XElement(Str + "Dimension", New XAttribute("id", m.Id), New XAttribute("position", pos),
                                                 New XElement(Str + "ConceptIdentity", Ref(m.Id, "Concept", "conceptscheme", cs)),
-                                                New XElement(Str + "LocalRepresentation", New XElement(Str + "Enumeration", Ref(m.Codelist, "Codelist", "codelist"))))
+                                                New XElement(Str + "LocalRepresentation", If(m.Codelist Is Nothing, New XElement(Str + "TextFormat", New XAttribute("textType", "String")),
+                                                    New XElement(Str + "Enumeration", Ref(m.Codelist, "Codelist", "codelist")))))
                                         End Function),
                         New XElement(Str + "TimeDimension", New XAttribute("id", "TIME_PERIOD"), New XAttribute("position", dsd.Dims.Count + 1),
                             New XElement(Str + "ConceptIdentity", Ref("TIME_PERIOD", "Concept", "conceptscheme", cs)))),
@@ -365,13 +366,13 @@ Public MustInherit Class SdmxService
             New XElement(Msg + "ErrorMessage", New XAttribute("code", code), New XElement(Com + "Text", New XAttribute(XmlNs + "lang", "en"), text)))))
     End Function
 
-    ''' <summary>For services whose bodies are gzip: Encode can return Gzip(reply).</summary>
+    ''' <summary>For services whose bodies are gzip: Encode can return Gzip(reply), labelled Content-Encoding: gzip.</summary>
     Protected Shared Function Gzip(reply As Reply) As Reply
         Using ms As New MemoryStream()
             Using gz As New GZipStream(ms, CompressionMode.Compress)
                 gz.Write(reply.Body, 0, reply.Body.Length)
             End Using
-            Return New Reply(reply.Status, reply.ContentType, ms.ToArray())
+            Return New Reply(reply.Status, reply.ContentType, ms.ToArray()) With {.ContentEncoding = "gzip"}
         End Using
     End Function
 End Class

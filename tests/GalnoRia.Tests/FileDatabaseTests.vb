@@ -46,6 +46,16 @@ Public Class FileDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub ReadByKeyTakesTheSeriesWithThatKeyOverAnEarlierNearMatch()
+        ' data\harbour: one 2.1 structure-specific file, HAM before RTM with the same other dimensions.
+        Dim db = HostCalls.OpenDb("GalnoRia.DatabaseManager", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "harbour"))
+        Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
+        db.ReadObject("harbour__CARGO=CONT.FREQ=Q.PORT=RTM", "", attr, vals, ids)
+        Assert.Equal("RTM", HostCalls.ToDictionary(attr)("PORT"))
+        Assert.Equal({21.5, 22.5}, vals)
+    End Sub
+
+    <Fact>
     Public Sub CompactReadKeepsTextValuesAndConvertsTheTimeFormat()
         Dim db = Open()
         Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing

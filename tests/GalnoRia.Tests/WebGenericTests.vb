@@ -114,6 +114,7 @@ Public Class WebGenericTests
         Assert.Equal(&H800407F7, ErrorOf(Sub() db.SearchByAttributes("DF*__A", "")))        ' too many matches (4 > 3)
         Assert.Equal(&H800407F7, ErrorOf(Sub() db.SearchByAttributes("ZZ*__A", "")))        ' no dataflow like ZZ*
         Assert.Equal(&H800403F5, ErrorOf(Sub() db.SearchByAttributes("ZZ", "")))            ' none containing ZZ
+        Assert.Equal(&H800403F5, ErrorOf(Sub() db.SearchByAttributes("", "")))              ' empty: every dataflow, too many
         Assert.Equal(&H800407F7, ErrorOf(Sub() db.SearchByAttributes("DF_NONE__A.FRA", "")))
         Assert.Empty(HostCalls.Search(db, "DF_UNDATA_ENERGY__A"))                            ' the service: no results
         Assert.Equal(&H800403F5, ErrorOf(Sub() Read(db, "DF_UNDATA_ENERGY__A.FRA.GDP_USD", Nothing)))

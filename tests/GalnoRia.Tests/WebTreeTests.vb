@@ -62,6 +62,7 @@ Public Class WebTreeTests
     <InlineData("GalnoRiaECB.DatabaseManager", "ECB", "EXR__FREQ=A", "exr__CURRENCY=JPY.CURRENCY_DENOM=EUR.EXR_SUFFIX=A.EXR_TYPE=SP00.FREQ=A|exr__CURRENCY=USD.CURRENCY_DENOM=EUR.EXR_SUFFIX=A.EXR_TYPE=SP00.FREQ=A")>
     <InlineData("GalnoRiaEurostat.DatabaseManager", "Eurostat", "une_rt_m__M.SA.PC_ACT.*", "une_rt_m__FREQ=M.GEO=DE.S_ADJ=SA.UNIT=PC_ACT|une_rt_m__FREQ=M.GEO=FR.S_ADJ=SA.UNIT=PC_ACT")>
     <InlineData("GalnoRiaOECD.DatabaseManager", "OECD", "DSD_NAMAIN1@DF_QNA__Q.*.*", "dsd_namain1@df_qna__FREQ=Q.REF_AREA=JPN.TRANSACTION=B1GQ|dsd_namain1@df_qna__FREQ=Q.REF_AREA=USA.TRANSACTION=B1GQ")>
+    <InlineData("GalnoRiaECB.DatabaseManager", "ECB", "EXR__*", "exr__CURRENCY=JPY.CURRENCY_DENOM=EUR.EXR_SUFFIX=A.EXR_TYPE=SP00.FREQ=A|exr__CURRENCY=JPY.CURRENCY_DENOM=EUR.EXR_SUFFIX=A.EXR_TYPE=SP00.FREQ=M|exr__CURRENCY=USD.CURRENCY_DENOM=EUR.EXR_SUFFIX=A.EXR_TYPE=SP00.FREQ=A|exr__CURRENCY=USD.CURRENCY_DENOM=EUR.EXR_SUFFIX=A.EXR_TYPE=SP00.FREQ=M")>
     Public Sub SearchFindsTheSeriesAndTheHostReadsAHit(progId As String, dbId As String, expression As String, expected As String)
         Dim db = Open(progId, dbId)
         Dim found = HostCalls.Search(db, expression)
@@ -76,6 +77,18 @@ Public Class WebTreeTests
         ' The search reads the dataflow list as SDMX-ML; StatCan's list of cubes is JSON.
         Dim ex = Assert.Throws(Of COMException)(Sub() HostCalls.Search(Open("GalnoRiaStatCan.DatabaseManager", "StatCan"), "DF_17100009__Q.1"))
         Assert.Equal(&H800407F7, ex.ErrorCode)
+    End Sub
+
+    <Fact>
+    Public Sub StatCanTreeLoadsFromTheCubeListASearchCached()
+        FileStorageCache.ClearCache("StatCan")
+        Dim db = Open("GalnoRiaStatCan.DatabaseManager", "StatCan")
+        Assert.Throws(Of COMException)(Sub() HostCalls.Search(db, "DF_18100004*"))
+        Dim browser As BrowseControl = db.SearchByBrowser(Nothing, Nothing)
+        Dim tree As TreeView = Nothing
+        Using window = ShowTree(browser, tree)
+            Assert.NotNull(Node(tree, "Labour/Employment and unemployment"))
+        End Using
     End Sub
 
     <Fact>
@@ -112,7 +125,7 @@ Public Class WebTreeTests
         ' OECD: the categorisation target is a dot path into nested categories.
         Dim oecd = Paths(New OECDService(New OECDRepository("https://sdmx.oecd.org/public/rest")).GetAllDatasetsTree())
         Assert.Contains("Datasets/Topic/Employment/Labour market statistics/Monthly unemployment rates (DSD_PRICES@DF_IALFS_UNE_M)", oecd)
-        Assert.Contains("Datasets/Others/Others/Key short-term economic indicators (DSD_PRICES@DF_KEI)", oecd)
+        Assert.Contains("Datasets/Others/Others/Key short-term economic indicators (DSD_KEI@DF_KEI)", oecd)
         ' Eurostat: branches and leaves of the table of contents; the leaf carries the dataset code.
         Dim estat = New EurostatService(New EurostatRepository("https://ec.europa.eu/eurostat/api/dissemination/sdmx/2.1")).GetAllDatasetsTree()
         Assert.Contains("Datasets/Population and social conditions (popul)/Labour market (labour)/Unemployment by sex and age - monthly data (une_rt_m)", Paths(estat))
@@ -147,6 +160,18 @@ Public Class WebTreeTests
         Return current
     End Function
 
+    ''' <summary>Shows the browser in a window and waits until its tree has loaded.</summary>
+    Private Shared Function ShowTree(browser As BrowseControl, ByRef tree As TreeView) As Form
+        Dim window As New Form With {.Width = 900, .Height = 600}
+        browser.Dock = DockStyle.Fill
+        window.Controls.Add(browser)
+        window.Show()
+        Dim loaded = Find(Of TreeView)(browser, "treeDataset")
+        Pump(Function() loaded.Nodes.Count > 0 AndAlso Find(Of Button)(browser, "btnRefresh").Enabled)
+        tree = loaded
+        Return window
+    End Function
+
     Private Shared Sub Mouse(grid As Control, handler As String, e As MouseEventArgs)
         grid.GetType().GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, {e})
     End Sub
@@ -161,7 +186,9 @@ Public Class WebTreeTests
     <InlineData("GalnoRiaEurostat.DatabaseManager", "Eurostat", "Economy and finance (economy)/National accounts (ESA 2010) (na10)", "Gross domestic product (GDP) and main components (nama_10_gdp)", 3, "btnCopy")>
     <InlineData("GalnoRiaOECD.DatabaseManager", "OECD", "Topic/Economy/National accounts", "Quarterly GDP and components (DSD_NAMAIN1@DF_QNA)", 3, "drag")>
     <InlineData("GalnoRiaStatCan.DatabaseManager", "StatCan", "Labour/Employment and unemployment", "Labour force characteristics by province, monthly (14100287)", 2, "btnCopy")>
-    Public Sub BrowseFromTheTreeToASelectionTheHostReads(progId As String, dbId As String, category As String, dataset As String, seriesCount As Integer, button As String)
+    <InlineData("GalnoRiaOECD.DatabaseManager", "OECD", "Others/Others", "Key short-term economic indicators (DSD_KEI@DF_KEI)", 1, "btnCopy", "UNIT_MEASURE", "GY|IX", "IX")>
+    Public Sub BrowseFromTheTreeToASelectionTheHostReads(progId As String, dbId As String, category As String, dataset As String, seriesCount As Integer, button As String,
+                                                         Optional dimension As String = Nothing, Optional offered As String = Nothing, Optional code As String = Nothing)
         Dim db = Open(progId, dbId)
         Dim attrNames As String = Nothing
         Dim browser As BrowseControl = db.SearchByBrowser(Nothing, attrNames)
@@ -177,12 +204,8 @@ Public Class WebTreeTests
                                                  End While
                                              End If
                                          End Sub
-        Using window As New Form With {.Width = 900, .Height = 600}
-            browser.Dock = DockStyle.Fill
-            window.Controls.Add(browser)
-            window.Show()
-            Dim tree = Find(Of TreeView)(browser, "treeDataset")
-            Pump(Function() tree.Nodes.Count > 0 AndAlso Find(Of Button)(browser, "btnRefresh").Enabled)
+        Dim tree As TreeView = Nothing
+        Using window = ShowTree(browser, tree)
             ' A click on the category lists its datasets; the user picks one and presses Next.
             Click(tree, Node(tree, category))
             Dim list = Find(Of ListView)(browser, "listViewContent")
@@ -194,6 +217,15 @@ Public Class WebTreeTests
                      series = Find(Of ucSearchSeries)(browser, "ucSearchSeries")
                      Return series IsNot Nothing AndAlso series.mdimensList IsNot Nothing
                  End Function)
+            If dimension IsNot Nothing Then
+                ' A dimension without a codelist offers the codes of the flow's content constraint.
+                Dim dlg = series.CreateFilterDialog(dimension, dimension, series.mdimensList.Values.Cast(Of DimCodeList)().Single(Function(d) d.id = dimension).pos - 1)
+                dlg.Show()
+                Dim codes = Find(Of CheckedListBox)(dlg, "chckdListBox")
+                Assert.Equal(offered.Split("|"c), codes.Items.Cast(Of Object)().Select(Function(i) i.ToString()).OrderBy(Function(c) c).ToArray())
+                codes.SetItemChecked(codes.Items.IndexOf(code), True)
+                Find(Of Button)(dlg, "btnSave").PerformClick()
+            End If
             Dim buttons = Find(Of Control)(series, "flpButtons")
             Find(Of Button)(buttons, "btnGetSeries").PerformClick()
             Dim grid = Find(Of DataGridView)(series, "dgvSeries")
@@ -210,6 +242,7 @@ Public Class WebTreeTests
         Assert.Equal(MessageId.HideDbWin, events(0))
         Assert.Contains(If(button = "btnOpen", MessageId.PreviewSelected, If(button = "btnCopy", MessageId.CopySelected, MessageId.DragSelected)), events)
         Assert.Equal(seriesCount, selected.Count)
+        If dimension IsNot Nothing Then Assert.Equal(code, selected.Values.Single()(dimension))
         ' The host reads a selected series.
         Dim ids As Object = Nothing, vals As Object = Nothing
         Dim first = selected.Keys.OrderBy(Function(k) k).First()
@@ -221,12 +254,8 @@ Public Class WebTreeTests
     <Fact>
     Public Sub TreeSearchBoxAndRefresh()
         Dim browser As BrowseControl = Open("GalnoRiaECB.DatabaseManager", "ECB").SearchByBrowser(Nothing, Nothing)
-        Using window As New Form With {.Width = 900, .Height = 600}
-            browser.Dock = DockStyle.Fill
-            window.Controls.Add(browser)
-            window.Show()
-            Dim tree = Find(Of TreeView)(browser, "treeDataset")
-            Pump(Function() tree.Nodes.Count > 0 AndAlso Find(Of Button)(browser, "btnRefresh").Enabled)
+        Dim tree As TreeView = Nothing
+        Using window = ShowTree(browser, tree)
             ' Typing in the search box lists, after a pause, every node whose title holds the text.
             Dim list = Find(Of ListView)(browser, "listViewContent")
             Find(Of TextBox)(browser, "txtSearch").Text = "PRICES"
