@@ -166,6 +166,11 @@ Public Class CategoryBrowserControl
         Timer1.Enabled = True
     End Sub
 
+    Private Sub CategoryBrowserControl_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
+        If Not lastAddFilterMenu Is Nothing Then lastAddFilterMenu.Dispose()
+        If Not regKey Is Nothing Then regKey.Close()
+    End Sub
+
     Private Sub CategoryBrowserControl_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         If e.Control = True Then
             If e.KeyCode.ToString = "F" Then
@@ -582,7 +587,7 @@ Public Class CategoryBrowserControl
             End If
             Dim ti As ActiveTagInfo1 = activeTags.Item(five)
             ti.tagId = StrConv(tagId, vbLowerCase)
-            ti.disabledTagId = False
+            ti.disabledTagId = Nothing
         Else
             Dim ti As New ActiveTagInfo1
             ti.tagId = tagId
@@ -962,6 +967,7 @@ Public Class CategoryBrowserControl
         If e.KeyCode = Keys.V And e.Control Then
             ' Replaces the whole box with the clipboard text rather than inserting at the caret.
             TagTextBox.Text = Clipboard.GetText()
+            e.SuppressKeyPress = True
         End If
     End Sub
 
@@ -1065,6 +1071,8 @@ Public Class CategoryBrowserControl
 
     End Sub
 
+    Private lastAddFilterMenu As ContextMenuStrip = Nothing
+
     Private Sub MenuStrip1_MouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles MenuStrip1.MouseClick
         If e.Button = Windows.Forms.MouseButtons.Right Then
             Dim count As Integer = MenuStrip1.Items.Count
@@ -1074,7 +1082,9 @@ Public Class CategoryBrowserControl
                 If (e.Location.X > limit) Then
                     ' A right click past the last strip item opens the add-filter menu at the
                     ' click point.
+                    If Not lastAddFilterMenu Is Nothing Then lastAddFilterMenu.Dispose()
                     Dim cm As ContextMenuStrip = MakeAddFilterMenu()
+                    lastAddFilterMenu = cm
                     Dim p As Point = e.Location
                     cm.Show(MenuStrip1.PointToScreen(p))
                 End If
