@@ -39,7 +39,7 @@ Public Class CompactXmlDataReader
 
             ' Keys drop the dash, e.g. "2020-Q1" becomes "2020Q1", matching the start and end
             ' values.
-            If ptd.Contains("-Q") Then
+            If ptd.Contains("-Q") Or ptd.Contains("-M") Or ptd.Contains("-S") Then
                 ptd = ptd.Replace("-", "")
             End If
 
@@ -138,7 +138,10 @@ Public Class CompactXmlDataReader
 
         Dim observations As IEnumerable(Of XElement) = seriesObj.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs")
         ' Takes the first and last Obs in document order, not the earliest and latest. With no
-        ' Obs, ElementAt throws.
+        ' Obs, no range is set and False is returned.
+        If Not observations.Any() Then
+            Return False
+        End If
         Dim firstObs As XElement = observations.ElementAt(0)
         Dim lastObs As XElement = observations.ElementAt(observations.Count - 1)
 
@@ -200,10 +203,20 @@ Public Class CompactXmlDataReader
             timeDim = dsdReader.GetTimeDimension()
             valueDim = dsdReader.GetPrimaryMeasure()
         End If
-        ' Attribute names come from the first Obs of the first series in serieslist and are reused
+        ' Attribute names come from the first Obs found in any series in serieslist and are reused
         ' for every series. Each pass resets to the DSD names first, so a name containing TIME or
         ' VALUE replaces them only when it is the last attribute.
-        Dim attributes As IEnumerable(Of XAttribute) = serieslist.ElementAt(0).Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").ElementAtOrDefault(0).Attributes()
+        Dim firstObs As XElement = Nothing
+        For Each ser As XElement In serieslist
+            firstObs = ser.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").FirstOrDefault()
+            If firstObs IsNot Nothing Then
+                Exit For
+            End If
+        Next
+        If firstObs Is Nothing Then
+            Return
+        End If
+        Dim attributes As IEnumerable(Of XAttribute) = firstObs.Attributes()
         For Each att As XAttribute In attributes
             Dim attname As String = att.Name.ToString()
             If (timeDim.Length > 0) Then
