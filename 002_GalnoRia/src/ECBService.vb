@@ -74,9 +74,9 @@ Public Class ECBService
                     Dim categorySchemeValue As String = GetAttributeValue(targetRefNode, "maintainableParentID")
                     Dim categoryValue As String = GetAttributeValue(targetRefNode, "id")
 
-                    Dim dataflow = dataflows(dataflowValue)
-                    Dim categoryScheme = categorySchemes(categorySchemeValue)
-                    If Not dataflow Is Nothing And Not categoryScheme Is Nothing Then
+                    Dim dataflow = If(dataflows.ContainsKey(dataflowValue), dataflows(dataflowValue), Nothing)
+                    Dim categoryScheme = If(categorySchemes.ContainsKey(categorySchemeValue), categorySchemes(categorySchemeValue), Nothing)
+                    If Not dataflow Is Nothing AndAlso Not categoryScheme Is Nothing AndAlso categoryScheme.Categories.ContainsKey(categoryValue) Then
                         categoryScheme.Categories(categoryValue).Dataflows.Add(dataflow)
                         If Not categorizedDataflows.ContainsKey(dataflowValue) Then
                             categorizedDataflows.Add(dataflowValue, dataflow)
