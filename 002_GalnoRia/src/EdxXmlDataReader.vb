@@ -80,6 +80,8 @@ Public Class StructureSpecificXSXmlDataReader
 
                     If Not seriesKeyVal.Contains(TIME_DIMENSION) Then
                         serieskey = serieskeyID.ToLower() & "__" & seriesKeyVal & "__" & TIME_DIMENSION
+                    Else
+                        serieskey = serieskeyID.ToLower() & "__" & seriesKeyVal
                     End If
                 Else
                     serieskey = serieskeyID.ToLower() & "__s" & numSeries.ToString("D3") & "__" & TIME_DIMENSION
@@ -165,7 +167,7 @@ Public Class StructureSpecificXSXmlDataReader
                 ' GetTimeAndValueDimensions must have found a time dimension, or this call throws.
                 If TIME_DIMENSION.Equals(seriesSuffixIdentifier) Then
 
-                    Dim attValue As String = CStr(seriesObj.Attribute(TIME_DIMENSION))
+                    Dim attValue As String = CStr(If(xchild.Attribute(TIME_DIMENSION), seriesObj.Attribute(TIME_DIMENSION)))
 
                     If Not seriesObservationInfo.ContainsKey(CStr(obsCount)) Then seriesObservationInfo.Add(CStr(obsCount), attValue)
                 Else
@@ -309,8 +311,10 @@ Public Class StructureSpecificXSXmlDataReader
             VALUE_DIMENSION = dsdReader.GetPrimaryMeasure()
         End If
 
-        ' Test on first obs in first serie child could search in subsequent obs if missing
-        For Each xAtt In (From ob As XElement In serieslist.ElementAt(0).Descendants() Where ob.Name.LocalName = "Obs").ElementAtOrDefault(0).Attributes()
+        ' Test on the first obs found in any serie
+        Dim firstObs As XElement = (From ob As XElement In serieslist.Descendants() Where ob.Name.LocalName = "Obs").FirstOrDefault()
+        If firstObs Is Nothing Then Exit Sub
+        For Each xAtt In firstObs.Attributes()
 
             Dim strAttName As String = xAtt.Name.ToString()
 
