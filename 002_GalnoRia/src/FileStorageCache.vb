@@ -144,12 +144,12 @@ Public Class FileStorageCache
         ' remove special characters from URL in order to use it as a filename
         Dim fileFullName As String
         Dim cacheFileName As String
-        Dim resourseURLparts() As String = resourceURL.Split(":")
+        Dim resourseURLparts() As String = resourceURL.Split(New Char() {":"c}, 2)
         If (resourseURLparts.Length <= 0) Then
             Throw New Exception("Invalid Url")
         End If
 
-        cacheFileName = resourseURLparts(1).Replace("/", "_").Replace("?", "_").Replace("*", "-")
+        cacheFileName = resourseURLparts(1).Replace("/", "_").Replace("?", "_").Replace("*", "-").Replace(":", "_")
 
         fileFullName = System.String.Format("{0}\{1}\{2}_{3}.gzip", galnoRiaTempFolder, agencyID, resourseType, cacheFileName)
 
