@@ -74,7 +74,7 @@ Public Class GenericTSXmlDataReader
                 ' check if series contains attributes with OBSERVATION level => then these should be regarded as own pseudo-series
                 ' so far the sequence matchedSeriesInfo => read data =>ReadData => Read object => daInfo is complete for daKey  
                 ' i.e. SERIES KEY + OBSERVATION ATTRIBUTES => it might be better to include observation attributes in the dataInfo part
-                For Each obativwas In Group.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").ElementAtOrDefault(0).Descendants().Where(Function(obattr) obattr.Name.LocalName = "Attributes").Descendants().Where(Function(x) x.Name.LocalName = "Value")
+                For Each obativwas In Group.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").Take(1).Descendants().Where(Function(obattr) obattr.Name.LocalName = "Attributes").Descendants().Where(Function(x) x.Name.LocalName = "Value")
                     ' register one (pseudo) series for each attribute value
                     Dim seriesSuffixOV As String = obativwas.Attribute("id")
                     If sKey > "" Then
@@ -129,6 +129,7 @@ Public Class GenericTSXmlDataReader
                         Dim val As String = Obvalattr.Attribute("value")
                         Dim FBVAL As String = val
                         If dsdReader IsNot Nothing Then FBVAL = dsdReader.GetCodeDesc(seriesSuffixIdentifier, val)
+                        If String.IsNullOrEmpty(FBVAL) Then FBVAL = val
                         ' If a period repeats, the first value is kept. Without a DSD reader, the
                         ' raw code is stored.
                         If Not (seriesObservationInfo.ContainsKey(timeID)) Then seriesObservationInfo.Add(timeID, FBVAL)
