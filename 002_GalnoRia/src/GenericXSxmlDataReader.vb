@@ -66,8 +66,8 @@ Public Class GenericXSXmlDataReader
             End If
 
             ' The first table held raw codes only to build the key. This new table is filled with
-            ' descriptions only when the plain key matches. Every alias key below stores this same
-            ' table instance.
+            ' descriptions only when the plain key or an alias key matches. Every alias key below
+            ' stores this same table instance.
             seriesAttributeInfo = New Collections.Hashtable()
             ' A filter such as "f" makes "abc__s007@f", so one series read under different filters
             ' keeps distinct keys.
@@ -86,10 +86,10 @@ Public Class GenericXSXmlDataReader
 
 
             ' Adds alias keys per series: the first Obs id, the time dimension, and each attribute
-            ' id on the first Obs. This needs at least one Obs with a child carrying an id.
+            ' id on the first Obs. The Obs id and time keys need a first Obs whose first child carries an id.
             If XmlDataReader.bUseAttributesAsSeries Then
                 Dim oElemFirst = xSeries.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs")
-                Dim obIDAttr As String = oElemFirst(0).Elements().ElementAt(0).Attribute(XName.Get("id")).Value
+                Dim obIDAttr As String = CType(oElemFirst.Take(1).Elements().Take(1).Attributes(XName.Get("id")).FirstOrDefault(), String)
                 If obIDAttr IsNot Nothing Then
                     If compSeriesKey > "" Then
                         completeSeriesKey = Me.DatasetID.ToLower() & "__" & compSeriesKey & "__" & obIDAttr
@@ -105,6 +105,7 @@ Public Class GenericXSXmlDataReader
 
                     If Util.MatchSearchExpression(completeSeriesKey, searchExpression) Then
                         If Not matchedSeriesInfo.ContainsKey(completeSeriesKey) Then
+                            If seriesAttributeInfo.Count = 0 Then ReadObjectAttributes(xSeries, seriesAttributeInfo)
                             matchedSeriesInfo.Add(completeSeriesKey, seriesAttributeInfo)
                         End If
                     End If
@@ -122,6 +123,7 @@ Public Class GenericXSXmlDataReader
 
                         If Util.MatchSearchExpression(completeSeriesKey, searchExpression) Then
                             If Not matchedSeriesInfo.ContainsKey(completeSeriesKey) Then
+                                If seriesAttributeInfo.Count = 0 Then ReadObjectAttributes(xSeries, seriesAttributeInfo)
                                 matchedSeriesInfo.Add(completeSeriesKey, seriesAttributeInfo)
                             End If
                         End If
@@ -130,7 +132,7 @@ Public Class GenericXSXmlDataReader
                 End If
 
 
-                Dim vElem = oElemFirst(0).Descendants().Where(Function(obattr) obattr.Name.LocalName = "Attributes").Descendants().Where(Function(x) x.Name.LocalName = "Value")
+                Dim vElem = oElemFirst.Take(1).Descendants().Where(Function(obattr) obattr.Name.LocalName = "Attributes").Descendants().Where(Function(x) x.Name.LocalName = "Value")
                 For Each vAttr As XElement In vElem
 
                     ' An XAttribute cast to String gives Nothing when the attribute is missing.
@@ -147,6 +149,7 @@ Public Class GenericXSXmlDataReader
 
                     If Util.MatchSearchExpression(completeSeriesKey, searchExpression) Then
                         If Not matchedSeriesInfo.ContainsKey(completeSeriesKey) Then
+                            If seriesAttributeInfo.Count = 0 Then ReadObjectAttributes(xSeries, seriesAttributeInfo)
                             matchedSeriesInfo.Add(completeSeriesKey, seriesAttributeInfo)
                         End If
                     End If
