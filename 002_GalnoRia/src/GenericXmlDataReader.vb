@@ -198,10 +198,10 @@ Public Class GenericXmlDataReader
             start_dt = start_dt.Replace("B", "S")
             end_dt = end_dt.Replace("B", "S")
         End If
-        ' Empty times give a count range, e.g. 40 Obs give "1" to "40".
+        ' Empty times give a count range, e.g. 40 Obs give "0" to "39".
         If start_dt.Length = 0 Then
-            startDt = 1
-            endDt = ds1.Count
+            startDt = 0
+            endDt = ds1.Count - 1
             Return True
         End If
 
