@@ -20,8 +20,8 @@ Public Class CrossSectionalXmlDataReader
             sectionList = From x In dataSource.Descendants() Where x.Name.LocalName = "Section"
         End If
         ' sectionList holds a lazy query, so Count and ElementAt walk the descendants again on
-        ' each call. Once ReadSeriesSelection has run, sectionList holds only the last group's
-        ' sections, and the index counts within that group.
+        ' each call. Once ReadSeriesSelection has run, sectionList holds the sections of all
+        ' groups in search order, and the index counts across groups.
         If viIdx >= 0 AndAlso viIdx < sectionList.Count Then Return sectionList.ElementAt(viIdx)
         Return Nothing
     End Function
@@ -79,6 +79,7 @@ Public Class CrossSectionalXmlDataReader
                 Next
             Next
         Next
+        sectionList = From g In groupList, x In g.Descendants() Where x.Name.LocalName = "Section" Select x
         Return True
     End Function
 
@@ -87,6 +88,7 @@ Public Class CrossSectionalXmlDataReader
         ' Extract group information and store it in serieAttributeInfo
         ReadObjectAttributes(sectObj, seriesAttributeInfo)
         ' If the seriesSuffixIdentifier is "value" keep the SuffixIdentifier as is, else convert it to uppercase
+        If seriesSuffixIdentifier Is Nothing Then seriesSuffixIdentifier = "value"
         If Not seriesSuffixIdentifier.Equals("value") Then seriesSuffixIdentifier = seriesSuffixIdentifier.ToUpper
 
         ' Read the series observations as defined by the seriesSuffixIdentifier
@@ -155,11 +157,11 @@ Public Class CrossSectionalXmlDataReader
                         If Not dsdReader Is Nothing Then seriesAttributeLabel = dsdReader.GetCodeDesc(seriesAttributeKey, seriesAttributeCode)
                         ' Construct the serie description from the concatenation of attributes
                         If serieDesc.Length > 0 Then serieDesc &= " | "
-                        ' The label is appended before it falls back to the code. Without a
-                        ' DSD, the group part of the description is empty pieces joined by " |
-                        ' ", while the table still gets the codes.
-                        serieDesc &= seriesAttributeLabel
+                        ' The label falls back to the code before it is appended. Without a
+                        ' DSD, the group part of the description and the table both get the
+                        ' codes.
                         If seriesAttributeLabel.Equals("") Then seriesAttributeLabel = seriesAttributeCode
+                        serieDesc &= seriesAttributeLabel
                         ' We now add the code description in the series attribute info
                         If Not seriesAttributeInfo.ContainsKey(seriesAttributeKey) Then seriesAttributeInfo.Add(seriesAttributeKey, seriesAttributeLabel)
                     End If
@@ -243,16 +245,17 @@ Public Class GenericAllDimensDataReader
             serieslist = XmlFileReader.ExtractElementsFromGzipXmlStream(DataFilePath, "DataSet")
         End If
 
-        ' A single table is created here and shared by every series and every matched key.
-        Dim attrInfo As New Hashtable(StringComparer.InvariantCultureIgnoreCase)
+        ' Each series gets its own table, shared by every matched key of that series.
+        Dim attrInfo As Hashtable
         Dim serieObs = From ob In serieslist.Descendants() Where ob.Name.LocalName = "Obs"
         Dim iserieObs As Integer = serieObs.Count
         ' The key ids come only from the first Obs in the whole selection and are reused for
         ' every DataSet. All series are assumed to share that layout.
-        Dim serieObs0key = serieObs.ElementAtOrDefault(0).Descendants().Where(Function(obattr) obattr.Name.LocalName = "Attributes" Or obattr.Name.LocalName = "ObsKey").Descendants().Where(Function(x) x.Name.LocalName = "Value")
+        Dim serieObs0key = serieObs.Take(1).Descendants().Where(Function(obattr) obattr.Name.LocalName = "Attributes" Or obattr.Name.LocalName = "ObsKey").Descendants().Where(Function(x) x.Name.LocalName = "Value")
 
         For Each serie As XElement In serieslist ' Each serie elment contains 01 unique Obs element
             iSeries += 1   ' Keep track of last series index
+            attrInfo = New Hashtable(StringComparer.InvariantCultureIgnoreCase)
             ReadObjectAttributes(serie, attrInfo)
 
             ' Create the serie unique keys
