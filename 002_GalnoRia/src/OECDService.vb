@@ -80,16 +80,21 @@ Public Class OECDService
 
             ' The target id is a dot-separated path through nested categories, so "ECO.GDP"
             ' resolves to Categories("ECO").Categories("GDP"). A segment absent from the scheme
-            ' makes the dictionary indexer throw KeyNotFoundException.
+            ' skips the categorisation.
             Dim categoryNames As String() = categoryName.Split("."c)
             Dim targetCategory As Category = Nothing
             If categoryNames.Length > 1 Then
-                targetCategory = matchedScheme.Categories(categoryNames(0))
+                matchedScheme.Categories.TryGetValue(categoryNames(0), targetCategory)
                 For i = 1 To categoryNames.Length - 1
-                    targetCategory = targetCategory.Categories(categoryNames(i))
+                    If targetCategory Is Nothing Then Exit For
+                    targetCategory.Categories.TryGetValue(categoryNames(i), targetCategory)
                 Next
             Else
-                targetCategory = matchedScheme.Categories(categoryName)
+                matchedScheme.Categories.TryGetValue(categoryName, targetCategory)
+            End If
+
+            If targetCategory Is Nothing Then
+                Continue For
             End If
 
             targetCategory.Dataflows.Add(matchedDataflow)
@@ -182,7 +187,7 @@ Public Class OECDService
         ' Expects "DATASET__FILTER": the text before the first "__" is the dataflow id and the
         ' text after it is the series filter. Text after a second "__" is ignored.
         Dim datasetId = searchExpression.Split(New String() {"__"}, StringSplitOptions.None)(0)
-        Dim seriesfilter = searchExpression.Split(New String() {"__"}, StringSplitOptions.None)(1)
+        Dim seriesfilter = searchExpression.Split(New String() {"__"}, StringSplitOptions.None).ElementAtOrDefault(1)
         If String.IsNullOrEmpty(datasetId) OrElse String.IsNullOrEmpty(seriesfilter) Then
             Return False
         End If
