@@ -36,11 +36,13 @@ Public Class SDMXDownloader
       End If
 
       Using response As HttpWebResponse = Download(url, downloadOptions)
-        ' GetContent decompresses only for exactly "gzip" or "deflate". A media-type
-        ' Content-Type is read as plain text, so a caller can pass defaultContentType to force
-        ' decoding.
+        ' GetContent decompresses only for exactly "gzip" or "deflate". Content-Encoding is used
+        ' when present; otherwise a media-type Content-Type is read as plain text, so a caller can
+        ' pass defaultContentType to force decoding.
         If defaultContentType <> "" Then
           content = GetContent(response.GetResponseStream(), defaultContentType)
+        ElseIf response.ContentEncoding <> "" Then
+          content = GetContent(response.GetResponseStream(), response.ContentEncoding.ToLowerInvariant())
         Else
           content = GetContent(response.GetResponseStream(), response.ContentType)
         End If
@@ -78,7 +80,9 @@ Public Class SDMXDownloader
       ' GetResponse already throws WebException for 4xx and 5xx, so this rejects other non-200
       ' codes such as 204.
       If (response.StatusCode <> HttpStatusCode.OK) Then
-        Throw New Exception("Response was " & CInt(response.StatusCode))
+        Dim statusCode As Integer = CInt(response.StatusCode)
+        response.Close()
+        Throw New Exception("Response was " & statusCode)
       End If
 
       Return response
@@ -126,6 +130,7 @@ Public Class SDMXDownloader
 
       ' Checked once the response arrives but before the file is created.
       If (cancellationToken.IsCancellationRequested = True) Then
+        response.Close()
         Throw New TaskCanceledException("Task cancelled")
       End If
 
