@@ -134,7 +134,7 @@ Public Class SDMXInseeDbMgr
                         optName = Trim(Left(opt, i))
                         ' i is zero-based and Mid is one-based, so i + 2 starts just after the
                         ' equals sign. "proxyserver=host:8080" yields "host:8080", while
-                        ' "proxyserver=" yields an empty string that still counts as present.
+                        ' "proxyserver=" yields an empty string, which SetProxyServer treats as absent.
                         optValue = Trim(Mid(opt, i + 2))
                     Else
                         ' A bare name is stored with a Nothing value, which SetProxyServer treats
@@ -156,7 +156,7 @@ Public Class SDMXInseeDbMgr
     ''' uses it, not only this connector. Returns whether a proxyserver option was given.
     ''' </summary>
     Public Function SetProxyServer(ByRef opts As Hashtable, useSSL As Boolean) As Boolean
-        Dim proxyExists As Boolean = (opts.Item("proxyserver") IsNot Nothing)
+        Dim proxyExists As Boolean = Not String.IsNullOrEmpty(CStr(opts.Item("proxyserver")))
 
         If proxyExists Then
             Dim proxyuser As String = opts.Item("proxyuser")
