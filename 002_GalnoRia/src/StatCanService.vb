@@ -155,6 +155,9 @@ Public Class StatCanService
         ElseIf key.IndexOf("=") = -1 Then
             keyPair = BuildSeriesKeyPairKey(key, dsdId)
         End If
+        If sanitizedKey Is Nothing OrElse keyPair Is Nothing Then
+            Return False
+        End If
 
         Dim localfile As String = sdmxRepository.GetSingleSeries(dataflowId.ToUpper, sanitizedKey)
         Dim xDsd As XDocument = Nothing
@@ -219,6 +222,7 @@ Public Class StatCanService
     ''' </summary>
     Private Function BuildSeriesKeyPairKey(filters As String, dsdId As String)
         Dim myDimensions = GetDimensions(dsdId)
+        If myDimensions Is Nothing Then Return Nothing
         Dim myVal = ""
         For i = 0 To myDimensions.Count - 1
             Dim k As String = myDimensions(i).ToString
@@ -236,7 +240,8 @@ Public Class StatCanService
     ''' </summary>
     Private Function BuildSeriesKey(filters As String, dsdId As String)
         Dim myDimensions = GetDimensions(dsdId)
-        Dim ht As New Hashtable
+        If myDimensions Is Nothing Then Return Nothing
+        Dim ht As New Hashtable(StringComparer.InvariantCultureIgnoreCase)
         Dim arr = Split(filters, ".")
         Dim k As String
         Dim v As String
@@ -275,8 +280,8 @@ Public Class StatCanService
             If Not nodot Then myKey += "."
             nodot = False
             Dim dimVal = ""
-            ' The Hashtable is case-sensitive, so only all-lowercase or all-uppercase names
-            ' are found. A mixed-case name such as "Geo" leaves its slot empty.
+            ' The Hashtable ignores case, so names are found whatever their case, including
+            ' a mixed-case name such as "Geo".
             dimVal = ht(dmID)
             If dimVal Is Nothing Then
                 dimVal = ht(dmID.ToUpper)
