@@ -92,7 +92,7 @@ Public Class StructureSpecificAllDimensDataReader
                 ' expression whose first part is SERIES_BDM.
                 If Not matchedSeriesInfo.ContainsKey(seriesName) Or searchParts.Length = 2 And searchParts(0).Equals("SERIES_BDM") Then
                     ' Every matched series shares this one Hashtable instance.
-                    matchedSeriesInfo.Add(seriesName, globalAttributes)
+                    matchedSeriesInfo(seriesName) = globalAttributes
                 End If
 
             End If
@@ -205,14 +205,16 @@ Public Class StructureSpecificAllDimensDataReader
         varAtt = serieslist.ElementAt(0).Descendants(). _
                  Where(Function(ob) ob.Name.LocalName = "Obs")(0).Attributes
 
-        ' Each pass resets to the DSD name when there is one, and a TIME or VALUE attribute then
-        ' overrides it. The last attribute of the first Obs therefore decides the result.
+        ' The time name starts as the DSD name when there is one, and a TIME attribute overrides it
+        ' when the Obs do not carry the DSD name.
+        ' For the value, each pass resets to the DSD name and a VALUE attribute then overrides it,
+        ' so the last attribute of the first Obs decides the value result.
+        If tDim.Length > 0 Then timeDimension = tDim
         For Each atrlis As XAttribute In varAtt
             Dim attname As String = atrlis.Name.ToString
-            If tDim.Length > 0 Then timeDimension = tDim
             If attname.Contains("TIME") And attname.Equals(tDim) Then
                 timeDimension = tDim
-            ElseIf attname.Contains("TIME") Then
+            ElseIf attname.Contains("TIME") AndAlso varAtt.All(Function(a) a.Name.ToString() <> tDim) Then
                 timeDimension = attname
             End If
 
