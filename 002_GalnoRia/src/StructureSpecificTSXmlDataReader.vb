@@ -140,9 +140,9 @@ Public Class StructureSpecificTSXmlDataReader
                 Dim seriesname As String = suffixDim
                 If dsdReader IsNot Nothing Then seriesname = dsdReader.GetCodeDesc(seriesSuffixIdentifier, suffixDim)
 
-                ' isnum is overwritten on each element, so only the last element decides
-                ' whether "alpha" is set.
-                isnum = IsNumeric(seriesname)
+                ' isnum stays true only while every element is numeric, so any text element
+                ' sets "alpha".
+                isnum = isnum AndAlso IsNumeric(seriesname)
                 If Not seriesObservationInfo.ContainsKey(timeDim) Then
                     seriesObservationInfo.Add(timeDim, seriesname)
                 End If
@@ -395,21 +395,21 @@ Public Class StructureSpecificTSXmlDataReader
         Dim observations As IEnumerable(Of XAttribute) = serieslist.ElementAt(0).Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").ElementAtOrDefault(0).Attributes
         'check the first serie
 
+        If dsdTimeDimension.Length > 0 Then timeDimension = dsdTimeDimension
+        If dsdValueDimension.Length > 0 Then valueDimension = dsdValueDimension
         For Each obsattr As XAttribute In observations
             Dim attname As String = obsattr.Name.ToString()
-            ' Each pass resets to the DSD name, but any attribute containing "TIME" overrides
-            ' it. The last attribute therefore decides the result, and the same holds for
-            ' VALUE below.
-            If dsdTimeDimension.Length > 0 Then timeDimension = dsdTimeDimension
+            ' The DSD name is the default. When the Obs do not carry it, an attribute containing
+            ' "TIME" overrides it, the last such attribute deciding, and the same holds for VALUE
+            ' below.
             If attname.Contains("TIME") And attname.Equals(dsdTimeDimension) Then
                 timeDimension = dsdTimeDimension
-            ElseIf attname.Contains("TIME") Then
+            ElseIf attname.Contains("TIME") AndAlso observations.All(Function(a) a.Name.ToString() <> dsdTimeDimension) Then
                 timeDimension = attname
             End If
-            If dsdValueDimension.Length > 0 Then valueDimension = dsdValueDimension
             If attname.Contains("VALUE") And attname.Equals(dsdValueDimension) Then
                 valueDimension = dsdValueDimension
-            ElseIf attname.Contains("VALUE") Then
+            ElseIf attname.Contains("VALUE") AndAlso observations.All(Function(a) a.Name.ToString() <> dsdValueDimension) Then
                 valueDimension = attname
 
             End If
