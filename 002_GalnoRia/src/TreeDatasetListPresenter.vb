@@ -194,10 +194,14 @@ Public Class TreeDatasetListPresenter
     view.ShowLoading()
     view.ToggleViewEnabled()
 
-    Await LoadDataSetAsync(True)
-
-    view.ToggleViewEnabled()
-    view.HideLoading()
+    Try
+      Await LoadDataSetAsync(True)
+    Catch ex As Exception
+      MessageBox.Show(ex.Message)
+    Finally
+      view.ToggleViewEnabled()
+      view.HideLoading()
+    End Try
   End Sub
 
   Private Async Function LoadDataSetAsync(Optional clearCache As Boolean = False) As Task
