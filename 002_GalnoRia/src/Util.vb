@@ -58,6 +58,9 @@ Public Class Util
             Catch ex As Exception
                 ' Files that cannot be opened or read up to a root element are left out of both
                 ' tables.
+                If xmlReader IsNot Nothing Then
+                    xmlReader.Close()
+                End If
                 Continue For
             End Try
 
@@ -84,6 +87,7 @@ Public Class Util
             If elementName.Equals("message:MessageGroup") Then
                 namespace_ = xmlReader.NamespaceURI
             End If
+            xmlReader.Close()
 
             ' fType keeps the root element name with its prefix, as written in the file.
             fInfo = New fileInfo()
