@@ -81,8 +81,8 @@ Public Class XmlDSDReader2_0
         End If
 
         Dim CodeValue As String = ""
-        ' Every path through the body returns, so only the first document in bestDsdList is
-        ' searched.
+        ' A document that lacks the concept or its code list is skipped, so later documents in
+        ' bestDsdList are searched too.
         For Each myDsd As XDocument In bestDsdList
             ' find structure information (ID, codelist ID)
             Dim structInfo As StructureInfo = FindStructure(myDsd, vsAnnotation, "Components", "Dimension")
@@ -90,15 +90,15 @@ Public Class XmlDSDReader2_0
                 structInfo = FindStructure(myDsd, vsAnnotation, "Components", "Attribute")
             End If
             If structInfo Is Nothing Then
-                ' This early return leaves the cache untouched.
-                Return vsConceptValue
+                ' The concept is not in this document, so the next one is searched.
+                Continue For
             End If
 
             ' find code list
             Dim listInfo As CodelistInfo = Nothing
             Dim myCodeList As XElement = FindCodeList(myDsd, structInfo.codelist, agencyId, listInfo)
             If myCodeList Is Nothing Then
-                Return vsConceptValue
+                Continue For
             End If
 
             Dim DSDStructInfo As DSDStructureInfo = dsdStructuresList(myDsd)
@@ -109,7 +109,7 @@ Public Class XmlDSDReader2_0
 
             Return CodeValue
         Next
-        ' This line is reached only when bestDsdList is empty.
+        ' This line is reached when no document has both the concept and its code list.
         mhtCodeDescCache.Add(cacheId, vsConceptValue)
         Return vsConceptValue
     End Function
@@ -119,9 +119,9 @@ Public Class XmlDSDReader2_0
                            ByVal structureListName As String, _
                            ByVal structureName As String) As StructureInfo
 
-        ' The key holds the concept name and list name only, e.g. "[FREQ][Components]". Neither
-        ' structureName nor the document is part of it.
-        Dim cacheId As String = "[" & vsName & "][" & structureListName & "]"
+        ' The key holds the concept name, list name, structure name and the document's hash code,
+        ' e.g. "[FREQ][Components][Dimension][12345]".
+        Dim cacheId As String = "[" & vsName & "][" & structureListName & "][" & structureName & "][" & doc.GetHashCode() & "]"
         If mhtStructureCache.ContainsKey(cacheId) Then
             Return mhtStructureCache(cacheId)
         End If
@@ -138,10 +138,10 @@ Public Class XmlDSDReader2_0
         Dim iCount = descendents.Count()
 
         For Each item As XElement In descendents
-            ' A matching element without conceptRef or codelist throws here.
+            ' A matching element without conceptRef throws here; one without codelist gets "".
             Dim name = item.Attribute("conceptRef").Value
             If name.Equals(vsName) Then
-                Dim codelist = item.Attribute("codelist").Value
+                Dim codelist = Util.myCAttStr(item.Attribute("codelist"))
                 structInfo = New StructureInfo
                 structInfo.id = name
                 structInfo.codelist = codelist
@@ -159,9 +159,9 @@ Public Class XmlDSDReader2_0
                                  ByRef codelistInfo As CodelistInfo) As XElement
 
         Dim language As String = ""
-        ' The key holds the codelist id and agency only, e.g. "[CL_X][AG][". The document is not
-        ' part of it.
-        Dim cacheId As String = "[" & codelistId & "][" & agencyID & "]["
+        ' The key holds the codelist id, agency and the document's hash code, e.g.
+        ' "[CL_X][AG][12345".
+        Dim cacheId As String = "[" & codelistId & "][" & agencyID & "][" & dsdDocument.GetHashCode()
         If mhtCodeListCache1.ContainsKey(cacheId) Then
             ' Both caches are always filled together, so a hit in the first means the second has
             ' the entry too.
