@@ -71,9 +71,11 @@ Public Class XmlDSDReader2_1
                         If (itm.Attribute("isExternalReference") IsNot Nothing) Then
                             xconceptSchemeInfo.isExternalReference = itm.Attribute("isExternalReference").Value
                         End If
-                        ' Hashtable.Add throws on a repeated key, so a document may hold only one
-                        ' concept scheme of the requested agency.
-                        ofilteredList.Add(xdoc, xconceptSchemeInfo)
+                        ' A document keeps one entry. A later scheme replaces it only when it is
+                        ' not an external reference.
+                        If Not ofilteredList.ContainsKey(xdoc) OrElse "false".Equals(xconceptSchemeInfo.isExternalReference) Then
+                            ofilteredList(xdoc) = xconceptSchemeInfo
+                        End If
                     End If
                 Next
             End If
@@ -135,11 +137,10 @@ Public Class XmlDSDReader2_1
                 oStructureInfo = FindStructure(dsdDoc, vsAnnotation, "AttributeList", "Attribute")
             End If
 
-            ' Not finding the concept in the first document ends the search. The raw code is
-            ' returned and nothing is cached.
+            ' Not finding the concept in a document moves the search on to the next one.
             If oStructureInfo Is Nothing Then
                 GetCodeDesc = vsConceptValue
-                Exit Function
+                Continue For
             Else
                 Dim oConceptInfo As ConceptInfo = FindConcept(dsdDoc, oStructureInfo.urn, oStructureInfo.id, structureURL)
                 ' The concept is not in this document. It is followed through the scheme's
@@ -150,7 +151,7 @@ Public Class XmlDSDReader2_1
                     Dim csObj As ConceptScheme
                     csObj = GetConceptScheme(dsdDoc, oStructureInfo.urn)
 
-                    If csObj.structureUrl IsNot Nothing Then
+                    If csObj IsNot Nothing AndAlso csObj.structureUrl IsNot Nothing Then
                         dsdDoc = XDocument.Load(csObj.structureUrl)
                     End If
 
@@ -170,12 +171,14 @@ Public Class XmlDSDReader2_1
                     End If
 
                     If xcodeList Is Nothing Then
+                        Directory.SetCurrentDirectory(currentPath)
                         Return vsConceptValue
                     Else
                         Dim xstructure As DSDStructureInfo = CType(dsdStructuresList(dsdDoc), DSDStructureInfo)
                         sStructureDecription = GetCodelistValue(xcodeList, vsConceptValue, vrCodeListInfo.language)
 
                         mhtCodeDescCache.Add(smnemonik, sStructureDecription)
+                        Directory.SetCurrentDirectory(currentPath)
                         Return sStructureDecription
                     End If
 
@@ -195,15 +198,15 @@ Public Class XmlDSDReader2_1
 
     Public Function FindStructure(ByRef doc As XDocument, vsName As String, structureListName As String, structureName As String) As StructureInfo
 
-        ' The key holds no document, so a structure found or missed in one document answers for
-        ' every later document.
-        Dim sKey As String = "[" & vsName & "]" & "[" & structureListName & "]"
+        ' The key holds the document's hash code, so a miss in one document leaves later
+        ' documents to be searched.
+        Dim sKey As String = "[" & vsName & "]" & "[" & structureListName & "][" & doc.GetHashCode() & "]"
         If mhtStructureCache.ContainsKey(sKey) Then Return CType(mhtStructureCache(sKey), StructureInfo)
 
         Dim foundStructure As StructureInfo = Nothing
 
         ' Only the first list with this name in the document is searched.
-        Dim oDimensionList As IEnumerable(Of XElement) = doc.Descendants.Where(Function(x) x.Name.LocalName = structureListName).ElementAtOrDefault(0).Descendants.Where(Function(x) x.Name.LocalName = structureName)
+        Dim oDimensionList As IEnumerable(Of XElement) = doc.Descendants.Where(Function(x) x.Name.LocalName = structureListName).Take(1).Descendants.Where(Function(x) x.Name.LocalName = structureName)
 
         Dim ii As Integer = oDimensionList.Count()
         Dim urn As String = ""
@@ -249,6 +252,7 @@ Public Class XmlDSDReader2_1
 
             End If
 
+            codelist = ""
             'searching for "LocalRepresentation" node
             Dim xlocalrepresentation As IEnumerable(Of XElement) = itm.Descendants.Where(Function(itm1) itm1.Name.LocalName = "LocalRepresentation")
 
@@ -266,6 +270,7 @@ Public Class XmlDSDReader2_1
             If typeName.Equals(vsName) Then
                 If urn.Length > 0 Then
                     foundStructure = New StructureInfo
+                    foundStructure.codelist = codelist
                     ' InStrRev is 1-based. For "...Concept=AG:CS(1.0).FREQ" it points at the last
                     ' dot, so id becomes "FREQ" and urn becomes "...Concept=AG:CS(1.0)". Splitting
                     ' on "=" then leaves "AG:CS(1.0)".
@@ -283,8 +288,7 @@ Public Class XmlDSDReader2_1
 
                     Else
                         ' The Ref path builds the same form from its attributes, e.g. agencyID
-                        ' "AG", parent "CS" and version "1.0" give "AG:CS(1.0)". The code list id
-                        ' is taken only on this path.
+                        ' "AG", parent "CS" and version "1.0" give "AG:CS(1.0)".
                         foundStructure.urn = agencyId & ":" & urn & "(" & maintainableParentVersion & ")"
                         foundStructure.id = id
                         foundStructure.codelist = codelist
@@ -305,15 +309,16 @@ Public Class XmlDSDReader2_1
     Public Function FindConcept(ByRef doc As XDocument, vsURN As String, vsName As String, ByRef structureURL As String) As ConceptInfo
 
         Dim conceptSchemes As IEnumerable(Of XElement) = doc.Descendants.Where(Function(x) x.Name.LocalName = "ConceptScheme")
+        structureURL = Nothing
 
         For Each xscheme As XElement In conceptSchemes
             ' The scheme urn is cut at the first "=" so that it compares in the
             ' "agency:scheme(version)" form built by FindStructure.
             Dim urn As String = xscheme.Attribute("urn").Value
             Dim agencyId As String = xscheme.Attribute("agencyID").Value
-            ' Converting a missing attribute to String gives Nothing. After a full miss, this
-            ' holds the last scheme's URL.
-            structureURL = xscheme.Attribute("structureURL")
+            ' Converting a missing attribute to String gives Nothing. Only the matching scheme's
+            ' URL is passed back.
+            Dim schemeURL As String = xscheme.Attribute("structureURL")
             Dim seperators() As String = {"="}
             Dim xarray As String()
             xarray = urn.Split(seperators, StringSplitOptions.None)
@@ -322,9 +327,10 @@ Public Class XmlDSDReader2_1
             End If
 
             If vsURN.Equals(urn) Then
-                ' Concepts are searched across the whole document, not only inside the matching
-                ' scheme. The first Concept with this id wins.
-                Dim xconcept As IEnumerable(Of XElement) = doc.Descendants.Where(Function(x) x.Name.LocalName = "Concept")
+                structureURL = schemeURL
+                ' Concepts are searched only inside the matching scheme. The first Concept with
+                ' this id wins.
+                Dim xconcept As IEnumerable(Of XElement) = xscheme.Descendants.Where(Function(x) x.Name.LocalName = "Concept")
                 Dim ii As Integer = xconcept.Count()
                 For Each itm1 As XElement In xconcept
                     Dim name As String = itm1.Attribute("id").Value
@@ -454,8 +460,8 @@ Public Class XmlDSDReader2_1
     End Function
 
     ''' <summary>
-    ''' Returns the first Name of the code whose id matches, and the code id itself when there is no
-    ''' match.
+    ''' Returns the Name in the requested language, else the first Name, of the code whose id
+    ''' matches, and the code id itself when there is no match.
     ''' </summary>
     Public Function GetCodelistValue(ByRef codelist As XElement, codeId As String, Optional structlang As String = "") As String
         Dim cds As IEnumerable(Of XElement) = codelist.Descendants.Where(Function(x) x.Name.LocalName = "Code")
@@ -464,14 +470,17 @@ Public Class XmlDSDReader2_1
                 Dim xnames As IEnumerable(Of XElement)
                 xnames = xcode.Descendants.Where(Function(itm) itm.Name.LocalName = "Name")
 
-                Dim firstName As XElement = xnames.ElementAt(0)
+                Dim firstName As XElement = xnames.FirstOrDefault()
                 ' this bit of code is retaining if lang=" " matches
                 If structlang.Length > 0 Then
-                    If xnames.Count > 0 AndAlso Util.GetNodeAttribute(firstName, "lang", True) = structlang Then
-                        Return firstName.FirstNode.ToString
-                    End If
+                    For Each xname As XElement In xnames
+                        If Util.GetNodeAttribute(xname, "lang", True) = structlang Then
+                            Return xname.FirstNode.ToString
+                        End If
+                    Next
                 End If
 
+                If firstName Is Nothing Then Return codeId
                 Return firstName.FirstNode.ToString
             End If
         Next
@@ -539,6 +548,7 @@ Public Class XmlDSDReader2_1
 
     Public Overrides Function GetTimeDimension() As String
         Dim response As String = ""
+        Dim currentPath As String = Directory.GetCurrentDirectory()
 
         ' set current directory
         If filepath.Length > 0 Then
@@ -554,16 +564,19 @@ Public Class XmlDSDReader2_1
                 ' The first TimeDimension found in the selected documents wins. An empty string
                 ' means none was found.
                 response = xitm.Attribute("id").Value
+                Directory.SetCurrentDirectory(currentPath)
                 Return response
             Next
         Next
 
+        Directory.SetCurrentDirectory(currentPath)
         Return response
     End Function
 
     Public Overrides Function GetPrimaryMeasure() As String
         Dim response As String = ""
 
+        Dim currentPath As String = Directory.GetCurrentDirectory()
         ' set current directory
         If filepath.Length > 0 Then
             Directory.SetCurrentDirectory(filepath)
@@ -579,10 +592,12 @@ Public Class XmlDSDReader2_1
                 ' returns 0 and the whole text is kept.
                 Dim structureIndex As Integer = InStrRev(response, ".")
                 response = response.Substring(structureIndex)
+                Directory.SetCurrentDirectory(currentPath)
                 Return response
             End If
         Next
 
+        Directory.SetCurrentDirectory(currentPath)
         Return response
     End Function
 End Class
