@@ -536,9 +536,9 @@ Public MustInherit Class XmlDataReader
 
             If Util.MatchSearchExpression(lsKey, searchExpression) Or lbFinalOK Then
                 ReadObjectAttributes(lvSerie, loAttributeValues, False)
-                ' The check uses the untruncated key. When keys are duplicated, the first series
+                ' The check uses the key as it is stored. When keys are duplicated, the first series
                 ' found is kept.
-                If Not matchedSeriesInfo.ContainsKey(lsKey) Then
+                If Not matchedSeriesInfo.ContainsKey(If(lsKey.Length > 255, lsKey.Substring(0, 255), lsKey)) Then
                     '2023-01-04: added check for key length here.
                     If lsKey.Length > 255 Then
                         ' Keys are capped at 255 characters. This is the same length above which
