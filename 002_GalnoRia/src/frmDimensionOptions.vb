@@ -384,7 +384,7 @@ Public Class frmDimensionOptions
         End If
         ' Because ItemCheck runs before the change, this is the old state and e.NewValue holds the
         ' new one. A value of 1 means Checked. Any other old state is treated as a new check.
-        Dim sCheck As Windows.Forms.CheckState = DimensionOptionsCLB.GetItemCheckState(e.Index) 'old check state
+        Dim sCheck As Windows.Forms.CheckState = e.CurrentValue 'old check state
 
         If mbSkipCheckChange = False Then
             'this code not executed if this procedure is called from inside another procedure
@@ -447,6 +447,8 @@ Public Class frmDimensionOptions
             ' clear and re-add below keeps only the checks found in mselectedFiltersList.
             FillDimensionOptions1()
             Me.SelectionsLabel.Visible = True
+        Else
+            FillDimensionOptions1()
         End If
 
         Dim nTempIndex As Integer = -1
