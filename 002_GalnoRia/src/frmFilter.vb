@@ -115,6 +115,8 @@ Public Class frmFilter
                     rlb.SelectedItems.Add("*")
                     mListBoxAsterisk(itemp2) = True
                 End If
+            Else
+                mListBoxAsterisk(itemp2) = True
             End If
         Else
             mListBoxAsterisk(itemp2) = False
@@ -188,14 +190,14 @@ Public Class frmFilter
                 If sSubkey > "" Then
                     sSubkey = sSubkey & "&"
                 End If
-                sSubkey = sSubkey & "startPeriod=" & System.Net.WebUtility.HtmlEncode(sStartPeriod)
+                sSubkey = sSubkey & "startPeriod=" & System.Net.WebUtility.UrlEncode(sStartPeriod)
             End If
             Dim sEndPeriod As String = Trim(txtEndPeriod.Text)
             If sEndPeriod > "" Then
                 If sSubkey > "" Then
                     sSubkey = sSubkey & "&"
                 End If
-                sSubkey = sSubkey & "endPeriod=" & System.Net.WebUtility.HtmlEncode(sEndPeriod)
+                sSubkey = sSubkey & "endPeriod=" & System.Net.WebUtility.UrlEncode(sEndPeriod)
             End If
             If sSubkey > "" Then
                 rKey = rKey & "?" & sSubkey
