@@ -245,7 +245,7 @@ Public Class frmFilterDimensions
                 Dim queryCR = From itm2 In xdocC.Descendants
                               Where itm2.Name.LocalName = "CubeRegion"
                 ' Only the first CubeRegion is read.
-                Dim xc As XElement = queryCR(0)
+                Dim xc As XElement = If(queryCR(0), New XElement("CubeRegion"))
                 Dim queryCon = From itm3 In xc.Descendants
                                Where itm3.Name.LocalName = "KeyValue"
 
@@ -447,7 +447,9 @@ Public Class frmFilterDimensions
         rsIDs = ""
         rsValues = ""
 
-        For Each itm As LI In lbxMain.SelectedItems
+        For Each oSel As Object In lbxMain.SelectedItems
+            Dim itm As LI = TryCast(oSel, LI)
+            If itm Is Nothing Then Continue For
             Dim sValue As String = itm.GetVal
             Dim sText As String = itm.ToString
             If sText = "*" Then
