@@ -231,6 +231,7 @@ Public Class frmFilterGrid
                 Dim ie3 As IEnumerable(Of XElement) = From itm2 In xccs.Descendants Where itm2.Name.LocalName = "CubeRegion"
                 ' Only the first CubeRegion is read.
                 Dim xcc As XElement = ie3(0)
+                If xcc IsNot Nothing Then
 
                 Dim ie4 As IEnumerable(Of XElement) = From itm3 In xcc.Descendants Where itm3.Name.LocalName = "KeyValue"
                 'Copy to the dcl structure
@@ -240,6 +241,7 @@ Public Class frmFilterGrid
                     ' match, dcl.constraints is left as it was.
                     If sAtt.Equals(dcl.id) Then dcl.constraints = itm
                 Next
+                End If
             Else
                 sErr = ""
             End If
