@@ -130,14 +130,15 @@ Public Class frmFilterSingle
             If .SelectionMode = SelectionMode.One Then Return
             Dim frmP As frmFilterGrid = CType(Me.ParentForm, frmFilterGrid)
             Dim mbAlreadyAsterisk As Boolean = mbAsterisk
-            If .SelectedItems.Contains("*") Then
+            Dim oAll As Object = .Items.Cast(Of Object)().FirstOrDefault(Function(o) o.ToString() = "*")
+            If oAll IsNot Nothing AndAlso .SelectedItems.Contains(oAll) Then
                 If .SelectedItems.Count > 1 Then
                     If mbAlreadyAsterisk Then
-                        .SelectedItems.Remove("*")
+                        .SelectedItems.Remove(oAll)
                         mbAsterisk = False
                     Else
                         .SelectedItems.Clear()
-                        .SelectedItems.Add("*")
+                        .SelectedItems.Add(oAll)
                         mbAsterisk = True
                     End If
                 End If
