@@ -107,7 +107,8 @@ Public Class frmPickCodelistFilters
             Next
             Me.Cursor = Cursors.Default
             Dim frmSeries As New frmPickSeries(mfrmParent, mPrefs, mdsInfo, tname, mDsdContents, mdimensList)
-            mfrmParent.Controls.Add(frmSeries)
+            frmSeries.StartPosition = FormStartPosition.CenterParent
+            frmSeries.ShowDialog(mfrmParent)
         End If
         If dataGridFilter.CurrentCell IsNot Nothing Then
             Dim rowIndex As Integer = dataGridFilter.CurrentCell.RowIndex
@@ -144,6 +145,7 @@ Public Class frmPickCodelistFilters
         ' Removes the series form examined last from frmDict by its Name.
         If alreadyDisplayed Then
             mfrmParent.frmDict.Remove(tmpSeriesFrm.Name)
+            tmpSeriesFrm.Dispose()
         End If
 
         'key does not currently exist in the Dictionary so lets 'Show' that form
@@ -179,6 +181,9 @@ Public Class frmPickCodelistFilters
             For i As Integer = 0 To loopTo
                 dataGridFilter.Rows(i).Cells(2).Value = "*"
                 dataGridFilter.Rows(i).Cells(1).Value = "*"
+            Next
+            For Each dlg As Form In filterOptionsDlgsHT.Values
+                dlg.Dispose()
             Next
             filterOptionsDlgsHT.Clear()
         End If
