@@ -131,11 +131,14 @@ Public Class frmPickDataset
     Private Sub ApplyFilter_Click(sender As Object, e As EventArgs) Handles ApplyFilter.Click
         ' A new view is built on each click without a Sort, so filtered rows follow table order
         ' rather than DataSetId order. An empty box clears the filter.
+        If mds.Tables.Count = 0 Then
+            Exit Sub
+        End If
         Dim dvDataSet As New DataView(mds.Tables(0))
         If FilterTB.TextLength > 0 Then
             ' Single quotes are doubled so the typed text stays inside the RowFilter string
-            ' literal.
-            Dim filter As String = String.Format("DataSetId like '%{0}%' Or DataSetDescription like '%{0}%'", FilterTB.Text.Replace("'", "''"))
+            ' literal, and pattern characters are bracketed so they match literally.
+            Dim filter As String = String.Format("DataSetId like '%{0}%' Or DataSetDescription like '%{0}%'", System.Text.RegularExpressions.Regex.Replace(FilterTB.Text.Replace("'", "''"), "[\[\]*%]", "[$0]"))
             dvDataSet.RowFilter = filter
         End If
         DataSetsGridView.DataSource = dvDataSet
