@@ -219,6 +219,10 @@ Public Class frmPickSeries
 
         Dim checkedRowsList As List(Of String) = New List(Of String)
         Dim collOfTables As Hashtable = New Hashtable
+        If mds.Tables.Count = 0 Then
+            mfrmParent.PrepareCurrentSelection(collOfTables)
+            Return
+        End If
         Dim columnCount As Integer = mds.Tables(0).Columns.Count
 
         ' Walks the table, not the filtered view, so ticked series hidden by the current filter
@@ -261,6 +265,8 @@ Public Class frmPickSeries
         Dim rowFilter As String = ""
         ' Single quotes are doubled so the text stays inside the quoted RowFilter literal.
         Dim filterText As String = FilterTB.Text.Replace("'", "''")
+        ' Pattern characters are bracketed so they match literally.
+        filterText = System.Text.RegularExpressions.Regex.Replace(filterText, "[\[\]*%]", "[$0]")
         'get header text fields of all visible columns and and add them to filter
         Dim list As List(Of String) = New List(Of String)
         For i As Integer = 0 To piNumCol - 1
@@ -274,6 +280,7 @@ Public Class frmPickSeries
                 list.Add(rowFilter)
             End If
         Next
+        If mds.Tables.Count = 0 Then Return
         Dim list2 As DataView = New DataView(mds.Tables(0))
         ' With no qualifying columns the joined filter is empty and every row is shown.
         list2.RowFilter = String.Join(" Or ", list.ToArray())
