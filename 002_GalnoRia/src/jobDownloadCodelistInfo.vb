@@ -70,7 +70,7 @@ Public Class jobDownloadCodelistInfo
             If DownloadCache.GetContent(url, responseString) Then
                 If contentType IsNot Nothing Then contentType = DownloadCache.GetContentType(url)
                 CreateCodeListInfoList(responseString, theId, dimCdL)
-                RaiseJobCompleted()
+                RaiseUpdateProgress()
                 Continue For
             End If
             Try
