@@ -3,8 +3,9 @@ Public Class ucSearchForSeriesIds
 
     End Sub
 
-    Private Sub RichTextBox1_KeyUp(sender As Object, e As KeyEventArgs) Handles SeriesIdsRichEditBox.KeyUp
+    Private Sub RichTextBox1_KeyUp(sender As Object, e As KeyEventArgs) Handles SeriesIdsRichEditBox.KeyDown
         If e.Control AndAlso e.KeyCode = Keys.V Then
+            e.SuppressKeyPress = True
             ' Appends clipboard text at the end, wherever the caret is.
             Me.SeriesIdsRichEditBox.Text += Clipboard.GetText()
         End If
