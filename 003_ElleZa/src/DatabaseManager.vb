@@ -456,7 +456,7 @@ Public Class DatabaseManager
     ''' Removes one pair of quotes, and only when both ends have one.
     ''' </summary>
     Private Function StripQuotes(ByRef val As String) As String
-        If Left(val, 1) = """" And Right(val, 1) = """" Then
+        If Len(val) >= 2 And Left(val, 1) = """" And Right(val, 1) = """" Then
             Return val.Substring(1, Len(val) - 2)
         Else
             Return val
@@ -676,6 +676,7 @@ Public Class DatabaseManager
         ' than OK, including closing the window, restores the backup.
         backup = CloneDefaultFields()
         Dim result = defaultFieldsWnd.ShowDialog()
+        defaultFieldsWnd.Dispose()
         If result = DialogResult.OK Then
             'save the static lists and return a preference string
             prefs = GetAttributePreferenceString()
