@@ -23,8 +23,8 @@ Public Class EditAllDialog
 
         ' remove all line breaks from textbox string 
         preferences = preferences.Replace(Chr(13) & Chr(10), Nothing)
-        preferences = preferences.Replace(Chr(13), Nothing)
-        preferences = preferences.Replace(Chr(10), Nothing)
+        preferences = preferences.Replace(vbCr, "")
+        preferences = preferences.Replace(vbLf, "")
 
         ' remove any trailing semicolon
         If Microsoft.VisualBasic.Right(preferences, 1) = ";" Then
