@@ -226,6 +226,12 @@ Public Class defaultFieldsDialog
                         If currentSector > 0 Then
 
                             defaultFields = manager.defaultStaticFields(0)
+                            ' Stored "All" entries may carry an alias, so compare their bare field names.
+                            If Not defaultFields Is Nothing Then
+                                Dim allAlias As String = Nothing
+                                defaultFields = Array.ConvertAll(Of String, String)(defaultFields, _
+                                    Function(spec As String) manager.SplitFieldSpec(allAlias, spec))
+                            End If
 
                             If Not defaultFields Is Nothing AndAlso defaultFields.Contains(fieldName) Then
                                 MsgBox("Field '" & fieldName & "' has already been added to All sectors", MsgBoxStyle.Exclamation)
