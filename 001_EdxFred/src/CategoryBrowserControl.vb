@@ -1850,6 +1850,7 @@ Partial Public Class CategoryBrowserControl
 
     End Sub
 
+    Private lastAddFilterMenu As ContextMenuStrip = Nothing
 
     Private Sub MenuStrip1_MouseClick(sender As System.Object, e As System.Windows.Forms.MouseEventArgs) Handles MenuStrip1.MouseClick
         If e.Button = MouseButtons.Right Then
@@ -1865,7 +1866,9 @@ Partial Public Class CategoryBrowserControl
                 ' Only pop up Add Filter Menu if  right click occurs to right of menu
                 ' otherwise ignore the reequest
                 If e.Location.X > thresholdX Then
+                    If Not lastAddFilterMenu Is Nothing Then lastAddFilterMenu.Dispose()
                     Dim addFilterMenu As ContextMenuStrip = MakeAddFilterMenu()
+                    lastAddFilterMenu = addFilterMenu
                     Dim location As Point = e.Location
                     addFilterMenu.Show(MenuStrip1.PointToScreen(location))
                 End If
