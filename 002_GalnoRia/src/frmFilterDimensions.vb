@@ -400,6 +400,8 @@ Public Class frmFilterDimensions
                     lb.SelectedItems.Add(oAsterisk)
                     mbAsterisk = True
                 End If
+            Else
+                mbAsterisk = True
             End If
         Else
             mbAsterisk = False

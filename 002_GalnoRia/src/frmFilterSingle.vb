@@ -141,6 +141,8 @@ Public Class frmFilterSingle
                         .SelectedItems.Add(oAll)
                         mbAsterisk = True
                     End If
+                Else
+                    mbAsterisk = True
                 End If
             Else
                 mbAsterisk = False
