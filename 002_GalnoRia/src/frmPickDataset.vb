@@ -106,6 +106,7 @@ Public Class frmPickDataset
         Next
 
         For Each key As String In lKeys
+            mfrmParent.frmDict(key).Dispose()
             mfrmParent.frmDict.Remove(key)
         Next
 
