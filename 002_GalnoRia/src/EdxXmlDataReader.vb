@@ -388,7 +388,7 @@ Public Class UtilityXmlDataReader
 
             End If
 
-            If date1.Contains("-Q") Then
+            If date1.Contains("-Q") Or date1.Contains("-M") Or date1.Contains("-S") Then
                 date1 = date1.Replace("-", "")
             End If
             ' Observations are keyed by period; a repeated period keeps the first value.

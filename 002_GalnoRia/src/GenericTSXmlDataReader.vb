@@ -155,7 +155,7 @@ Public Class GenericTSXmlDataReader
                         timeID = timeID.Replace("B", "S")
                         timeID = timeID.Replace("-", "")
                     End If
-                    If timeID.Contains("-Q") OrElse timeID.Contains("-S") Then
+                    If timeID.Contains("-Q") OrElse timeID.Contains("-M") OrElse timeID.Contains("-S") Then
                         'adjust date now from 2017-Q1 to 2017Q1
                         timeID = timeID.Replace("-", "")
                     End If

@@ -62,7 +62,7 @@ Public Class GenericXmlDataReader
                 theDate = theDate.Replace("-", "")
             End If
             ' e.g. "2001-Q3" becomes "2001Q3".
-            If theDate.Contains("-Q") Then
+            If theDate.Contains("-Q") Or theDate.Contains("-M") Or theDate.Contains("-S") Then
                 theDate = theDate.Replace("-", "")
             End If
             ' The first Obs for a date wins; later ones with the same date are dropped.
