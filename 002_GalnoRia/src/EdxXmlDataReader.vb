@@ -488,9 +488,10 @@ Public Class UtilityXmlDataReader
 
         Dim xObs As IEnumerable(Of XElement) = (From ob As XElement In seriesObj.Descendants() Where ob.Name.LocalName = "Obs")
 
-        ' The series must have at least one Obs, and the first child of an Obs is read as its
+        ' A series without Obs gives False, and the first child of an Obs is read as its
         ' period. Start and end come from the first and last Obs in document order and are swapped
         ' below if they run backwards.
+        If Not xObs.Any() Then Return False
         Dim xobsstart As XElement = (xObs.ElementAt(0).Elements()).ElementAt(0)
         Dim xobsend As XElement = (xObs.ElementAt(xObs.Count() - 1).Elements()).ElementAt(0)
 

@@ -187,6 +187,7 @@ Public Class GenericXmlDataReader
         ' get all the observations
         Dim ds1 = From ob In seriesObj.Descendants
                   Where ob.Name.LocalName = "Obs"
+        If Not ds1.Any() Then Return False
 
         startObs = ds1.ElementAt(0).Elements.ElementAt(0)
         EndObs = ds1.ElementAt(ds1.Count - 1).Elements.ElementAt(0)

@@ -69,7 +69,7 @@ Public Class StructureSpecificAllDimensDataReader
         Dim definedAttribute As IEnumerable(Of XAttribute)
         ' Attribute names come only from the first Obs, so attributes that appear only on later
         ' Obs produce no series.
-        definedAttribute = obsElements(0).Attributes
+        definedAttribute = obsElements.Take(1).Attributes
 
         ' The global attributes are read from the first DataSet only.
         ReadObjectAttributes(serieslist.ElementAt(0), globalAttributes)
@@ -202,8 +202,8 @@ Public Class StructureSpecificAllDimensDataReader
         End If
 
         Dim varAtt As IEnumerable(Of XAttribute)
-        varAtt = serieslist.ElementAt(0).Descendants(). _
-                 Where(Function(ob) ob.Name.LocalName = "Obs")(0).Attributes
+        varAtt = serieslist.Descendants(). _
+                 Where(Function(ob) ob.Name.LocalName = "Obs").Take(1).Attributes
 
         ' The time name starts as the DSD name when there is one, and a TIME attribute overrides it
         ' when the Obs do not carry the DSD name.

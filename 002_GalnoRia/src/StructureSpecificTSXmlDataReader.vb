@@ -322,11 +322,12 @@ Public Class StructureSpecificTSXmlDataReader
 
         Dim observations As IEnumerable(Of XElement) = seriesObj.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs")
 
-        ' Returns False with the output dates untouched when either dimension is unknown.
-        If timeDimens Is Nothing Or valueDimens Is Nothing Then Return False
+        ' Returns False with the output dates untouched when either dimension is unknown or there
+        ' is no Obs.
+        If timeDimens Is Nothing Or valueDimens Is Nothing Or Not observations.Any() Then Return False
 
         ' Only the first and last Obs in document order are compared, and they are swapped if
-        ' reversed. At least one Obs is required, or ElementAt throws.
+        ' reversed.
         Dim startObs As XElement = observations.ElementAt(0)
         Dim endObs As XElement = observations.ElementAt(observations.Count() - 1)
         Dim startTime As String = startObs.Attribute(timeDimens)
@@ -390,9 +391,8 @@ Public Class StructureSpecificTSXmlDataReader
         If dsdReader IsNot Nothing Then dsdValueDimension = dsdReader.GetPrimaryMeasure()
 
 
-        ' Only the first Obs of the first series is inspected. serieslist must already be set
-        ' and hold a series with at least one Obs.
-        Dim observations As IEnumerable(Of XAttribute) = serieslist.ElementAt(0).Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").ElementAtOrDefault(0).Attributes
+        ' Only the first Obs found in the series is inspected. serieslist must already be set.
+        Dim observations As IEnumerable(Of XAttribute) = serieslist.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").Take(1).Attributes
         'check the first serie
 
         If dsdTimeDimension.Length > 0 Then timeDimension = dsdTimeDimension
