@@ -102,7 +102,7 @@ Public Class CrossSectionalXmlDataReader
                 ' already in a reused dictionary rather than throwing.
                 If Not seriesObservationInfo.ContainsKey(iObservation) Then seriesObservationInfo.Add(iObservation, sVal)
                 'Check if it numeric variable
-                isNumericSerie = IsNumeric(sVal)
+                isNumericSerie = isNumericSerie AndAlso IsNumeric(sVal)
             Else
                 'convert code to its full description 
                 Dim vLObs As String = sectionObs.Attribute(seriesSuffixIdentifier)
@@ -113,7 +113,7 @@ Public Class CrossSectionalXmlDataReader
                 ' value.
                 If sCodeDesc.ToString.Length > 0 Then sCodeLabel = sCodeDesc.ToString Else sCodeLabel = vLObs
                 ' Check if it numeric variable
-                isNumericSerie = IsNumeric(sCodeLabel)
+                isNumericSerie = isNumericSerie AndAlso IsNumeric(sCodeLabel)
                 If Not seriesObservationInfo.ContainsKey(iObservation) Then seriesObservationInfo.Add(iObservation, sCodeLabel)
             End If
             iObservation += 1

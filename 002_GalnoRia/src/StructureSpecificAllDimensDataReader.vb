@@ -116,6 +116,8 @@ Public Class StructureSpecificAllDimensDataReader
         ' below.
         timeFormat = CStr(seriesAttributeInfo("TIME_FORMAT"))
 
+        If seriesSuffixIdentifier Is Nothing Then seriesSuffixIdentifier = valueDimension
+        If seriesSuffixIdentifier Is Nothing Then Return False
         seriesSuffixIdentifier = seriesSuffixIdentifier.ToUpper
         Dim obsCount As Integer = 1
         Dim seriesobs = seriesObj.Descendants.Where(Function(ob) ob.Name.LocalName = "Obs")
@@ -141,7 +143,7 @@ Public Class StructureSpecificAllDimensDataReader
             End If
 
             'Check if series is NUMERIC and set type attribute
-            IsAlpha = IsNumeric(obsCodeDesc)
+            IsAlpha = IsAlpha AndAlso IsNumeric(obsCodeDesc)
 
             ' Keys are one-based observation positions as strings, and an existing key keeps its
             ' value.
@@ -153,8 +155,8 @@ Public Class StructureSpecificAllDimensDataReader
         Next li
 
 
-        ' IsAlpha is overwritten for every Obs, so only the last observation's value decides the
-        ' type.
+        ' IsAlpha stays true only while every observation's value is numeric, so any text value
+        ' sets the type.
         If Not seriesAttributeInfo.ContainsKey("type") AndAlso Not IsAlpha Then
             seriesAttributeInfo.Add("type", "alpha")
         End If
