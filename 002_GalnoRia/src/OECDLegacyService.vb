@@ -166,7 +166,7 @@ Public Class OECDLegacyService
     Public Function GetSeriesValuesAndAttributes(searchExpression As String, ByRef attr As Object, ByRef vals As Object, ByRef ids As Object) As Object
         ' search expression must be in this format datasetId__seriesFilter
         Dim datasetName As String = searchExpression.Split(New String() {"__"}, StringSplitOptions.None)(0)
-        Dim seriesFilter As String = searchExpression.Split(New String() {"__"}, StringSplitOptions.None)(1)
+        Dim seriesFilter As String = searchExpression.Split(New String() {"__"}, StringSplitOptions.None).ElementAtOrDefault(1)
         If String.IsNullOrEmpty(datasetName) OrElse String.IsNullOrEmpty(seriesFilter) Then
             Return False
         End If

@@ -132,12 +132,12 @@ Public Class StatCanService
 
     ''' <summary>
     ''' searchExpression is "&lt;dataflowId&gt;__&lt;key&gt;", for example "DF_123__1.2.3".
-    ''' Without "__" the index 1 throws. The key is either positional or a list of
+    ''' Without "__" False is returned. The key is either positional or a list of
     ''' dimension=value pairs, and each form is converted to the other.
     ''' </summary>
     Public Function GetSeriesAttributes(searchExpression As String, ByRef attr As Object, ByRef vals As Object, ByRef ids As Object)
         Dim dataflowId As String = searchExpression.Split(New String() {"__"}, StringSplitOptions.None)(0)
-        Dim key As String = searchExpression.Split(New String() {"__"}, StringSplitOptions.None)(1)
+        Dim key As String = searchExpression.Split(New String() {"__"}, StringSplitOptions.None).ElementAtOrDefault(1)
 
         If String.IsNullOrEmpty(dataflowId) OrElse String.IsNullOrEmpty(key) Then
             Return False
