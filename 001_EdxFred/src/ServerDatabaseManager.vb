@@ -160,7 +160,7 @@ Public Class ServerDatabaseManager
         Dim proxyScheme As String
         Dim proxyPort As Integer
 
-        If proxyServer Is Nothing Then
+        If String.IsNullOrEmpty(proxyServer) Then
             Return False
         End If
 

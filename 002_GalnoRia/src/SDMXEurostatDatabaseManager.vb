@@ -105,9 +105,9 @@ Public Class SDMXEurostatDatabaseManager
     ''' </summary>
     Public Function SetProxyServer(ByRef opts As Hashtable, useSSL As Boolean) As Boolean
         Dim proxyIsUsed As Boolean
-        ' A missing Hashtable key reads as Nothing, so the presence of proxyserver alone turns
-        ' the proxy on.
-        If opts("proxyserver") IsNot Nothing Then
+        ' A missing Hashtable key reads as Nothing, so a proxyserver option with a value alone
+        ' turns the proxy on.
+        If Not String.IsNullOrEmpty(CStr(opts("proxyserver"))) Then
             Dim username As String = opts("proxyuser")
             Dim password As String = opts("proxypwd")
             Dim protocol As String

@@ -169,7 +169,7 @@ Public Class SDMXIMFDbMgr
     Public Function SetProxyServer(ByRef opts As Hashtable, useSSL As Boolean) As Boolean
         ' Needs a value, not just the flag. The proxy below applies to every later request in
         ' the process.
-        If opts.Item("proxyserver") IsNot Nothing Then
+        If Not String.IsNullOrEmpty(CStr(opts.Item("proxyserver"))) Then
 
             ' Set default proxy according to eviews settings
             Dim proxyUser As String = CStr(opts.Item("proxyuser"))

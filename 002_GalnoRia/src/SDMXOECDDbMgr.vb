@@ -151,10 +151,10 @@ Public Class SDMXOECDDbMgr
 
     ''' <summary>
     ''' Replaces the static WebRequest.DefaultWebProxy for the whole process. The return value tells
-    ''' whether a proxyserver option was present.
+    ''' whether a proxyserver option with a value was present.
     ''' </summary>
     Public Function SetProxyServer(ByRef opts As Hashtable, useSSL As Boolean) As Boolean
-        Dim proxyExists As Boolean = (opts.Item("proxyserver") IsNot Nothing)
+        Dim proxyExists As Boolean = Not String.IsNullOrEmpty(CStr(opts.Item("proxyserver")))
 
         If proxyExists Then
             Dim proxyuser As String = opts.Item("proxyuser")

@@ -154,7 +154,7 @@ Public Class SDMXStatCanDbMgr
     ''' </summary>
     Function SetProxyServer(ByRef opts As Collections.Hashtable, ByVal useSSL As Boolean) As Boolean
 
-        If opts("proxyserver") IsNot Nothing Then
+        If Not String.IsNullOrEmpty(CStr(opts("proxyserver"))) Then
             Dim proxyuser As String = opts("proxyuser")
             Dim proxypwd As String = opts("proxypwd")
             Dim proxyproto As String

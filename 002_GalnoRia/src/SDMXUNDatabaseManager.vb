@@ -147,10 +147,10 @@ Public Class SDMXUNDatabaseManager
 
     ''' <summary>
     ''' Changes WebRequest.DefaultWebProxy for the entire process, not just this connector. Returns
-    ''' True only when a proxyserver option exists.
+    ''' True only when a proxyserver option with a value exists.
     ''' </summary>
     Public Function SetProxyServer(ByRef opts As Hashtable, useSSL As Boolean) As Boolean
-        Dim proxyExists As Boolean = (opts.Item("proxyserver") IsNot Nothing)
+        Dim proxyExists As Boolean = Not String.IsNullOrEmpty(CStr(opts.Item("proxyserver")))
 
         If proxyExists Then
             Dim proxyuser As String = opts.Item("proxyuser")

@@ -180,11 +180,11 @@ Public Class ServerDatabaseManager
 
     ''' <summary>
     ''' Sets WebRequest.DefaultWebProxy for the whole process. Returns False and leaves the current
-    ''' proxy untouched when there is no proxyserver option. opts must not be Nothing.
+    ''' proxy untouched when there is no proxyserver option with a value. opts must not be Nothing.
     ''' </summary>
     Public Function SetProxyServer(ByRef opts As Hashtable, ByVal useSSL As Boolean) As Boolean
 
-        If opts.Item("proxyserver") Is Nothing = False Then
+        If Not String.IsNullOrEmpty(CStr(opts.Item("proxyserver"))) Then
             Dim proxyuser As String = opts.Item("proxyuser")
             Dim proxypwd As String = opts.Item("proxypwd")
             Dim protocol As String
