@@ -235,7 +235,7 @@ Public Class OECDLegacyService
         Dim dims As New SortedList
         GetDimensionCodeList(GetDSD(dsdId, ""), dims)
 
-        Dim ht As New Hashtable
+        Dim ht As New Hashtable(StringComparer.InvariantCultureIgnoreCase)
 
         ' Pairs are dot-separated "id=value" items. Pairs containing "*" are dropped, and a
         ' repeated id makes Add throw.
@@ -282,8 +282,7 @@ Public Class OECDLegacyService
 
             'get the value of each dimension. Remove any * as they have the same effect as no value
             Dim val As String = ""
-            ' The table is case-sensitive, so only all-lower-case or all-upper-case filter ids are
-            ' found.
+            ' The table ignores case, so filter ids are found in any case.
             val = ht.Item(dimName)
             If val Is Nothing Then
                 val = ht.Item(dimName.ToUpper)

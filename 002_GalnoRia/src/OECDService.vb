@@ -225,6 +225,9 @@ Public Class OECDService
         ElseIf seriesfilter.IndexOf("=") = -1 Then
             seriesKeyPairKey = BuildSeriesKeyPairKey(seriesfilter, dsdId, agencyId)
         End If
+        If seriesKey Is Nothing OrElse seriesKeyPairKey Is Nothing Then
+            Return False
+        End If
 
         'get series values
         Dim seriesFile As String = sdmxRepository.GetSingleSeries(datasetId.ToUpper(), seriesKey)
@@ -510,6 +513,7 @@ Public Class OECDService
     ''' </summary>
     Private Function BuildSeriesKeyPairKey(filters As String, dsdId As String, agencyId As String)
         Dim dims = GetDimensions(dsdId, agencyId)
+        If dims Is Nothing Then Return Nothing
         Dim seriesKey = ""
         For i As Integer = 0 To dims.Count - 1
             Dim dim_name As String = dims(i).ToString()
@@ -531,8 +535,9 @@ Public Class OECDService
 
         'get dimensions in order
         Dim dims = GetDimensions(dsdId, agencyId)
+        If dims Is Nothing Then Return Nothing
 
-        Dim htFilters As New Hashtable()
+        Dim htFilters As New Hashtable(StringComparer.InvariantCultureIgnoreCase)
         Dim parts = Split(filters, ".")
 
         If parts.Length > 1 Then
@@ -579,8 +584,7 @@ Public Class OECDService
 
             Dim dimVal As String = ""
 
-            ' The key is looked up lower-cased first, then upper-cased, so filter keys in mixed
-            ' case match neither.
+            ' The table ignores case, so filter keys match in any case.
             dimVal = htFilters(dimName)
             If dimVal Is Nothing Then
                 dimVal = htFilters(dimName.ToUpper())
