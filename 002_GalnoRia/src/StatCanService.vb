@@ -75,14 +75,16 @@ Public Class StatCanService
                             If subjectCode Is Nothing Or subjectCode = "" Then
                                 Continue For
                             End If
-                            If subjectCode.Length > 2 Then
-                                FindParentInSubjects(subjectCode, rootSubject.Subjects(subjectCode.Substring(0, 2))).Subjects(subjectCode).Tables.Add(d)
-                            Else
-                                ' A two-character code must match a top-level subject already
-                                ' loaded, or this throws. A cube listing the same code twice
-                                ' is added twice.
-                                rootSubject.Subjects(subjectCode).Tables.Add(d)
-                            End If
+                            ' A code missing from the subject list leaves the cube out of that
+                            ' subject only. A cube listing the same code twice is added twice.
+                            Try
+                                If subjectCode.Length > 2 Then
+                                    FindParentInSubjects(subjectCode, rootSubject.Subjects(subjectCode.Substring(0, 2))).Subjects(subjectCode).Tables.Add(d)
+                                Else
+                                    rootSubject.Subjects(subjectCode).Tables.Add(d)
+                                End If
+                            Catch ex As KeyNotFoundException
+                            End Try
                         Next
                     End If
                 Next
