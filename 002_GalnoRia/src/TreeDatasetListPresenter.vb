@@ -182,9 +182,13 @@ Public Class TreeDatasetListPresenter
   Private Async Sub LoadData()
     view.ShowLoading()
 
-    Await LoadDataSetAsync()
-
-    view.HideLoading()
+    Try
+      Await LoadDataSetAsync()
+    Catch ex As Exception
+      MessageBox.Show(ex.Message)
+    Finally
+      view.HideLoading()
+    End Try
   End Sub
 
   ''' <summary>
