@@ -91,6 +91,7 @@ Public Class SDMXDownloader
       Dim exceptionMsg As String
       If (Not webError.Response Is Nothing) Then
         exceptionMsg = CType(webError.Response, HttpWebResponse).StatusDescription & webError.Message
+        webError.Response.Close()
       Else
         exceptionMsg = webError.Message
       End If

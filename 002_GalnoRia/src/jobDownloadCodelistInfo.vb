@@ -125,6 +125,7 @@ Public Class jobDownloadCodelistInfo
                 Catch wex As WebException
                     If wex.Response IsNot Nothing Then
                         msErrorMsg = CType(wex.Response, HttpWebResponse).StatusDescription
+                        wex.Response.Close()
                     Else
                         msErrorMsg = wex.Message
                     End If

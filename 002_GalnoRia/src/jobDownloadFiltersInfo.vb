@@ -92,6 +92,7 @@ Public Class jobDownloadFiltersInfo
         Catch wex As WebException
             If wex.Response IsNot Nothing Then
                 msErrorMsg = CType(wex.Response, HttpWebResponse).StatusDescription
+                wex.Response.Close()
             Else
                 msErrorMsg = wex.Message
             End If
