@@ -116,7 +116,7 @@ Partial Public Class CategoryBrowserControl
         ''' <param name="categoryId">The "current" category</param>
         ''' <param name="filterTags">A list of tag id's to be used as filters</param>
         ''' <param name="searchText">A search string to be used to further screen category contents</param>
-        ''' <param name="TasortOrder">Description, recent, popularity, etc...</param>
+        ''' <param name="sortOrder">Description, recent, popularity, etc...</param>
         ''' <param name="parentId">The parent category ID for the requested category 
         ''' </param>
         ''' <param name="description">Composite description of the category group</param>
@@ -125,7 +125,7 @@ Partial Public Class CategoryBrowserControl
         ''' <param name="childDescriptions">Category descriptions of the child categories</param>
         ''' <param name="childSeriesNames">Names (mnemonics) of the (filter-qualified) child series</param>
         ''' <param name="childSeriesDescriptions">Series descriptions of the (filter-qualified) child series</param>
-        Function GetCategoryInfo(ByVal categoryId As Integer, ByVal filterTags() As String, ByVal searchText As String, ByVal TasortOrder As String _
+        Function GetCategoryInfo(ByVal categoryId As Integer, ByVal filterTags() As String, ByVal searchText As String, ByVal sortOrder As String _
                                     , ByRef parentId As Integer, ByRef description As String, ByRef categoryPath As String, ByRef childIds As Integer(), ByRef childDescriptions As String(), ByRef childSeriesNames As String(), ByRef childSeriesDescriptions As String()) As Integer
 
         ''' <summary>
@@ -884,8 +884,8 @@ Partial Public Class CategoryBrowserControl
                         Exit For
                     End If
                 Next
-                Dim elderBro As New ToolStripMenuItem(menuText, Nothing, New EventHandler(AddressOf TagMenu_SiblingClicked))
-                menuItem.DropDownItems.Insert(insertionPoint, elderBro)
+                Dim siblingItem As New ToolStripMenuItem(menuText, Nothing, New EventHandler(AddressOf TagMenu_SiblingClicked))
+                menuItem.DropDownItems.Insert(insertionPoint, siblingItem)
             End If
 
             taginfo = activeTags.Item(tagIndex)
@@ -1003,8 +1003,8 @@ Partial Public Class CategoryBrowserControl
                     Exit For
                 End If
             Next
-            Dim elderBro As New ToolStripMenuItem(menuText, Nothing, New EventHandler(AddressOf TagMenu_SiblingClicked))
-            menuItem.DropDownItems.Insert(insertionPoint, elderBro)
+            Dim siblingItem As New ToolStripMenuItem(menuText, Nothing, New EventHandler(AddressOf TagMenu_SiblingClicked))
+            menuItem.DropDownItems.Insert(insertionPoint, siblingItem)
         End If
 
         Dim taginfo As ActiveTagInfo = activeTags.Item(lastTagClicked)

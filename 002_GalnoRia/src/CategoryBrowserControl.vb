@@ -36,7 +36,7 @@ Public Class CategoryBrowserControl
     ''' </summary>
     Public Interface ICategorySource
 
-        Function GetCategoryInfo(ByVal categoryId As Integer, ByVal filterTags As String(), ByVal searchText As String, ByVal TasortOrder As String, _
+        Function GetCategoryInfo(ByVal categoryId As Integer, ByVal filterTags As String(), ByVal searchText As String, ByVal sortOrder As String, _
                                  ByRef parentId As Integer, ByRef description As String, ByRef categoryPath As String, _
                                  ByRef childIds() As Integer, ByRef childDescriptions() As String, _
                                  ByRef childSeriesNames() As String, ByRef childSeriesDescriptions() As String, ByVal ownerWindow As Windows.Forms.IWin32Window) As Integer
@@ -539,7 +539,7 @@ Public Class CategoryBrowserControl
         Dim groupId As String = source.GetTagGroupId(tagId)
         Dim groupLabel As String = source.GetTagGroupLabel(groupId)
         Dim foundGroup As Boolean = False
-        Dim five As Integer = 0
+        Dim groupIndex As Integer = 0
         ' Tags in group "gen" never share a menu; each gets its own entry.
         If (groupId <> "gen") Then
             Dim i As Integer
@@ -550,12 +550,12 @@ Public Class CategoryBrowserControl
                     Exit For
                 End If
             Next
-            five = i
+            groupIndex = i
         End If
         If foundGroup Then
-            ' five is the index in activeTags of the tag's group; the group's menu is found
+            ' groupIndex is the index in activeTags of the tag's group; the group's menu is found
             ' through the tail-of-strip rule above.
-            Dim menuItem As ToolStripMenuItem = MenuStrip1.Items.Item(MenuStrip1.Items.Count - activeTags.Count + five)
+            Dim menuItem As ToolStripMenuItem = MenuStrip1.Items.Item(MenuStrip1.Items.Count - activeTags.Count + groupIndex)
             ' Menu text starting with "<" means the group has no chosen tag and lists no siblings.
             Dim suppressSiblings As Boolean = (Strings.Left(menuItem.Text, 1) = "<")
             Dim mi As String = UnmakeTagMenuText(menuItem.Text)
@@ -585,7 +585,7 @@ Public Class CategoryBrowserControl
                 Dim itemN As New ToolStripMenuItem(mi, Nothing, AddressOf Me.TagMenu_SiblingClicked)
                 menuItem.DropDownItems.Insert(itemLow, itemN)
             End If
-            Dim ti As ActiveTagInfo1 = activeTags.Item(five)
+            Dim ti As ActiveTagInfo1 = activeTags.Item(groupIndex)
             ti.tagId = StrConv(tagId, vbLowerCase)
             ti.disabledTagId = Nothing
         Else

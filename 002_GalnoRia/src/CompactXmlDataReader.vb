@@ -183,9 +183,9 @@ Public Class CompactXmlDataReader
             Catch ex As Exception
                 endDate = New DateTime(ed, 1, 1, 0, 0, 0)
             End Try
-            Dim summat As Integer = DateTime.Compare(strtDate, endDate)
+            Dim comparison As Integer = DateTime.Compare(strtDate, endDate)
             ' A descending series is swapped so start is never after end.
-            If summat < 0 Or summat = 0 Then
+            If comparison < 0 Or comparison = 0 Then
                 startDt = str
                 endDt = ed
             Else

@@ -74,9 +74,9 @@ Public Class GenericTSXmlDataReader
                 ' check if series contains attributes with OBSERVATION level => then these should be regarded as own pseudo-series
                 ' so far the sequence matchedSeriesInfo => read data =>ReadData => Read object => daInfo is complete for daKey  
                 ' i.e. SERIES KEY + OBSERVATION ATTRIBUTES => it might be better to include observation attributes in the dataInfo part
-                For Each obativwas In Group.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").Take(1).Descendants().Where(Function(obattr) obattr.Name.LocalName = "Attributes").Descendants().Where(Function(x) x.Name.LocalName = "Value")
+                For Each obsAttributeValue In Group.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").Take(1).Descendants().Where(Function(obattr) obattr.Name.LocalName = "Attributes").Descendants().Where(Function(x) x.Name.LocalName = "Value")
                     ' register one (pseudo) series for each attribute value
-                    Dim seriesSuffixOV As String = obativwas.Attribute("id")
+                    Dim seriesSuffixOV As String = obsAttributeValue.Attribute("id")
                     If sKey > "" Then
                         targetTLO = dsdIdx.ToLower + "__" + sKey + "__" + seriesSuffixOV
                     Else
@@ -127,12 +127,12 @@ Public Class GenericTSXmlDataReader
                     ' upper-cased suffix.
                     If seriesSuffixIdentifier.Equals(id) Then
                         Dim val As String = Obvalattr.Attribute("value")
-                        Dim FBVAL As String = val
-                        If dsdReader IsNot Nothing Then FBVAL = dsdReader.GetCodeDesc(seriesSuffixIdentifier, val)
-                        If String.IsNullOrEmpty(FBVAL) Then FBVAL = val
+                        Dim valueDesc As String = val
+                        If dsdReader IsNot Nothing Then valueDesc = dsdReader.GetCodeDesc(seriesSuffixIdentifier, val)
+                        If String.IsNullOrEmpty(valueDesc) Then valueDesc = val
                         ' If a period repeats, the first value is kept. Without a DSD reader, the
                         ' raw code is stored.
-                        If Not (seriesObservationInfo.ContainsKey(timeID)) Then seriesObservationInfo.Add(timeID, FBVAL)
+                        If Not (seriesObservationInfo.ContainsKey(timeID)) Then seriesObservationInfo.Add(timeID, valueDesc)
                     End If
                 Next
             Else
@@ -188,9 +188,9 @@ Public Class GenericTSXmlDataReader
                     For Each Keyvalue As XElement In Group.Descendants().Where(Function(x) x.Name.LocalName = "Value")
                         Dim id As String = Keyvalue.Attribute("id")
                         Dim val As String = Keyvalue.Attribute("value")
-                        Dim FBVAL As String = ""
+                        Dim valueDesc As String = ""
                         If dsdReader IsNot Nothing Then
-                            FBVAL = dsdReader.GetCodeDesc(id, val)
+                            valueDesc = dsdReader.GetCodeDesc(id, val)
                         End If
 
                         ' if key element id starts with FREQ then take as frequency
@@ -205,8 +205,8 @@ Public Class GenericTSXmlDataReader
                                 If description.Length > 0 Then description = description + " | "
                                 ' Uses the raw code when the DSD gives no description. Parts are
                                 ' joined with " | ".
-                                If FBVAL.Equals("") Then FBVAL = val
-                                description = description + FBVAL
+                                If valueDesc.Equals("") Then valueDesc = val
+                                description = description + valueDesc
                             End If
                             ' add attributes in VB
                             If Not vbForKey Then

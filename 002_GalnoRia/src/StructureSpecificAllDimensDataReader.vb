@@ -108,7 +108,7 @@ Public Class StructureSpecificAllDimensDataReader
         Dim timeDimension As String = Nothing, valueDimension As String = Nothing
         Me.GetTimeAndValueDimensions(timeDimension, valueDimension)
 
-        Dim IsAlpha As Boolean = True
+        Dim allNumeric As Boolean = True
         'determine time format.
 
         Dim timeFormat As String
@@ -143,7 +143,7 @@ Public Class StructureSpecificAllDimensDataReader
             End If
 
             'Check if series is NUMERIC and set type attribute
-            IsAlpha = IsAlpha AndAlso IsNumeric(obsCodeDesc)
+            allNumeric = allNumeric AndAlso IsNumeric(obsCodeDesc)
 
             ' Keys are one-based observation positions as strings, and an existing key keeps its
             ' value.
@@ -155,9 +155,9 @@ Public Class StructureSpecificAllDimensDataReader
         Next li
 
 
-        ' IsAlpha stays true only while every observation's value is numeric, so any text value
+        ' allNumeric stays true only while every observation's value is numeric, so any text value
         ' sets the type.
-        If Not seriesAttributeInfo.ContainsKey("type") AndAlso Not IsAlpha Then
+        If Not seriesAttributeInfo.ContainsKey("type") AndAlso Not allNumeric Then
             seriesAttributeInfo.Add("type", "alpha")
         End If
 
@@ -212,8 +212,8 @@ Public Class StructureSpecificAllDimensDataReader
         ' For the value, each pass resets to the DSD name and a VALUE attribute then overrides it,
         ' so the last attribute of the first Obs decides the value result.
         If tDim.Length > 0 Then timeDimension = tDim
-        For Each atrlis As XAttribute In varAtt
-            Dim attname As String = atrlis.Name.ToString
+        For Each obsAttribute As XAttribute In varAtt
+            Dim attname As String = obsAttribute.Name.ToString
             If attname.Contains("TIME") And attname.Equals(tDim) Then
                 timeDimension = tDim
             ElseIf attname.Contains("TIME") AndAlso varAtt.All(Function(a) a.Name.ToString() <> tDim) Then

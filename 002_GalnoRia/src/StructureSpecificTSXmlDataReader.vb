@@ -27,8 +27,8 @@ Public Class StructureSpecificTSXmlDataReader
         Dim datasetName As String = ""
 
         datasetName = DatasetID
-        Dim timedens As String = Nothing
-        Dim valuedens As String = Nothing
+        Dim timeDimension As String = Nothing
+        Dim valueDimension As String = Nothing
 
         If dataSource IsNot Nothing Then
             serieslist = dataSource.Descendants().Where(Function(x) x.Name.LocalName = "Series")
@@ -36,7 +36,7 @@ Public Class StructureSpecificTSXmlDataReader
             serieslist = XmlFileReader.ExtractElementsFromGzipXmlStream(DataFilePath, "Series")
         End If
 
-        GetTimeAndValueDimensions(timedens, valuedens)
+        GetTimeAndValueDimensions(timeDimension, valueDimension)
 
         For Each s As XElement In serieslist
             sCount += 1
@@ -90,7 +90,7 @@ Public Class StructureSpecificTSXmlDataReader
                 Dim obsAttributes As IEnumerable(Of XAttribute) = s.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").ElementAtOrDefault(0).Attributes()
                 For Each sAttr As XAttribute In obsAttributes
                     Dim attrname As String = sAttr.Name.LocalName.ToString()
-                    If Not attrname.Equals(timedens) And Not attrname.Equals(valuedens) Then
+                    If Not attrname.Equals(timeDimension) And Not attrname.Equals(valueDimension) Then
                         If seriesSuffixKey > "" Then
                             name = datasetName.ToLower() + "__" + seriesSuffixKey + "__" + attrname
                         Else
@@ -116,9 +116,9 @@ Public Class StructureSpecificTSXmlDataReader
 
         ReadObjectAttributes(seriesObj, seriesAttributeInfo)
 
-        Dim timedens As String = Nothing
-        Dim valuedens As String = Nothing
-        GetTimeAndValueDimensions(timedens, valuedens)
+        Dim timeDimension As String = Nothing
+        Dim valueDimension As String = Nothing
+        GetTimeAndValueDimensions(timeDimension, valueDimension)
         Dim isnum As Boolean = True
         Dim timeFormat As String = seriesAttributeInfo.Item("TIME_FORMAT")
 
@@ -131,7 +131,7 @@ Public Class StructureSpecificTSXmlDataReader
 
             For Each sAttr As XElement In seriesObj.Elements()
                 Dim suffixDim As String = sAttr.Attribute(seriesSuffixIdentifier)
-                Dim timeDim As String = sAttr.Attribute(timedens)
+                Dim timeDim As String = sAttr.Attribute(timeDimension)
 
                 If (timeFormat IsNot Nothing) And (timeDim IsNot Nothing) Then
                     Util.ConvertDateFormat(timeFormat, timeDim)
@@ -154,12 +154,12 @@ Public Class StructureSpecificTSXmlDataReader
             Dim observ As IEnumerable(Of XElement) = seriesObj.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs")
             ' Returns False after the attributes have already been added to the caller's
             ' table.
-            If timedens Is Nothing Or valuedens Is Nothing Then Return False
+            If timeDimension Is Nothing Or valueDimension Is Nothing Then Return False
 
             Dim isBiMonth As Boolean = False
             For Each obs As XElement In observ
-                Dim valueDim As String = obs.Attribute(valuedens)
-                Dim timeDim As String = obs.Attribute(timedens)
+                Dim valueDim As String = obs.Attribute(valueDimension)
+                Dim timeDim As String = obs.Attribute(timeDimension)
 
                 If (timeFormat IsNot Nothing) And (timeDim IsNot Nothing) Then
                     Util.ConvertDateFormat(timeFormat, timeDim)
@@ -294,11 +294,11 @@ Public Class StructureSpecificTSXmlDataReader
                 seriesAttributeInfo.Add("description", SeriesDesc)
             End If
 
-            Dim timedens As String = Nothing
-            Dim valuedens As String = Nothing
-            GetTimeAndValueDimensions(timedens, valuedens)
+            Dim timeDimension As String = Nothing
+            Dim valueDimension As String = Nothing
+            GetTimeAndValueDimensions(timeDimension, valueDimension)
 
-            GetTimeRange(timedens, valuedens, seriesObj, startDate, endDate, seriesAttributeInfo.Item("freq"))
+            GetTimeRange(timeDimension, valueDimension, seriesObj, startDate, endDate, seriesAttributeInfo.Item("freq"))
             Dim timeFormat As String = seriesAttributeInfo.Item("TIME_FORMAT")
 
             If timeFormat IsNot Nothing Then

@@ -114,8 +114,8 @@ Public Class XmlDSDReader2_1
     Public Overrides Function GetCodeDesc(vsAnnotation As String, vsConceptValue As String) As String
         ' The key joins both inputs, e.g. "[FREQ][M]". The same code under another concept gets
         ' its own entry.
-        Dim smnemonik As String = "[" & vsAnnotation & "]" & "[" & vsConceptValue & "]"
-        If mhtCodeDescCache.ContainsKey(smnemonik) Then Return Util.myCStr(mhtCodeDescCache(smnemonik))
+        Dim cacheKey As String = "[" & vsAnnotation & "]" & "[" & vsConceptValue & "]"
+        If mhtCodeDescCache.ContainsKey(cacheKey) Then Return Util.myCStr(mhtCodeDescCache(cacheKey))
         Dim sStructureDecription As String = ""
         Dim structureURL As String = Nothing
         'remember the current directory
@@ -177,7 +177,7 @@ Public Class XmlDSDReader2_1
                         Dim xstructure As DSDStructureInfo = CType(dsdStructuresList(dsdDoc), DSDStructureInfo)
                         sStructureDecription = GetCodelistValue(xcodeList, vsConceptValue, vrCodeListInfo.language)
 
-                        mhtCodeDescCache.Add(smnemonik, sStructureDecription)
+                        mhtCodeDescCache.Add(cacheKey, sStructureDecription)
                         Directory.SetCurrentDirectory(currentPath)
                         Return sStructureDecription
                     End If
@@ -191,7 +191,7 @@ Public Class XmlDSDReader2_1
 
         ' Codes that could not be resolved are cached as themselves, so the lookup is not
         ' repeated.
-        mhtCodeDescCache.Add(smnemonik, vsConceptValue)
+        mhtCodeDescCache.Add(cacheKey, vsConceptValue)
         Return vsConceptValue
 
     End Function
@@ -403,12 +403,12 @@ Public Class XmlDSDReader2_1
 
         ' The key holds no document, so the first document that resolves a code list id and agency
         ' answers for all the others.
-        Dim smnemonik As String = "[" & clIdentification & "]" & "[" & agencyID & "]" & "["
-        If mhtCodeListCache1.ContainsKey(smnemonik) Then
+        Dim cacheKey As String = "[" & clIdentification & "]" & "[" & agencyID & "]" & "["
+        If mhtCodeListCache1.ContainsKey(cacheKey) Then
             ' Both caches are always written together, so checking the first one is enough for the
             ' second.
-            codelistInfo = CType(mhtCodeListCache2(smnemonik), CodelistInfo)
-            Return CType(mhtCodeListCache1(smnemonik), XElement)
+            codelistInfo = CType(mhtCodeListCache2(cacheKey), CodelistInfo)
+            Return CType(mhtCodeListCache1(cacheKey), XElement)
         End If
 
         Dim codelists As IEnumerable(Of XElement) = dsdDocument.Descendants.Where(Function(x) x.Name.LocalName = "Codelist")
@@ -443,9 +443,9 @@ Public Class XmlDSDReader2_1
                     codelistInfo.name = xname1.FirstNode.ToString
                 End If
 
-                mhtCodeListCache1.Add(smnemonik, xcodelist)
+                mhtCodeListCache1.Add(cacheKey, xcodelist)
                 Dim cinfo As CodelistInfo = codelistInfo
-                mhtCodeListCache2.Add(smnemonik, cinfo)
+                mhtCodeListCache2.Add(cacheKey, cinfo)
 
                 Return xcodelist
             End If
@@ -453,8 +453,8 @@ Public Class XmlDSDReader2_1
 
         ' Misses are cached as Nothing in both tables. Later calls return Nothing and clear
         ' codelistInfo.
-        mhtCodeListCache1.Add(smnemonik, Nothing)
-        mhtCodeListCache2.Add(smnemonik, Nothing)
+        mhtCodeListCache1.Add(cacheKey, Nothing)
+        mhtCodeListCache2.Add(cacheKey, Nothing)
         Return Nothing
 
     End Function

@@ -201,10 +201,10 @@ Public Class ucSearchDatasets
         ' its id.
         If mSelectedRowID.Length > 0 Then
             ' This is a frig to ensure that the dataset selected previously remains selected
-            Dim datagiled As DataGridViewRow
-            For Each datagiled In datasetsGridView.Rows
-                If datagiled.Cells(0).Value = mSelectedRowID Then
-                    datagiled.Selected = True
+            Dim datasetRow As DataGridViewRow
+            For Each datasetRow In datasetsGridView.Rows
+                If datasetRow.Cells(0).Value = mSelectedRowID Then
+                    datasetRow.Selected = True
                 End If
             Next
         End If

@@ -3,7 +3,7 @@ Public Class ucSearchForSeriesIds
 
     End Sub
 
-    Private Sub RichTextBox1_KeyUp(sender As Object, e As KeyEventArgs) Handles SeriesIdsRichEditBox.KeyDown
+    Private Sub SeriesIdsRichEditBox_KeyDown(sender As Object, e As KeyEventArgs) Handles SeriesIdsRichEditBox.KeyDown
         If e.Control AndAlso e.KeyCode = Keys.V Then
             e.SuppressKeyPress = True
             ' Appends clipboard text at the end, wherever the caret is.

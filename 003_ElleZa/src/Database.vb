@@ -258,7 +258,7 @@ Public Class Database
         Dim fieldVA As String
 
         Dim startDateStr As String
-        Dim timeOutIntervalntervalCount As Integer
+        Dim timeOutElapsed As Integer
         Dim hstFieldList As ArrayList
         Dim startHstDateStr As Object
         Dim desiredField As String
@@ -381,19 +381,19 @@ Public Class Database
 
         cntr = 0
         numSec = -1
-        timeOutIntervalntervalCount = 0
+        timeOutElapsed = 0
         ' Consecutive TIMEOUT events add up, and any other event resets the count. With an
         ' interval of 5000 and a total of 30000, the seventh timeout in a row throws. Only a final
         ' RESPONSE ends the loop; PARTIAL_RESPONSE messages are processed and waiting continues.
         Do
             ev = manager.session.NextEvent(manager.timeOutInterval)
             If ev.Type = [Event].EventType.TIMEOUT Then
-                timeOutIntervalntervalCount += manager.timeOutInterval
-                If timeOutIntervalntervalCount > manager.timeOutTotal Then
+                timeOutElapsed += manager.timeOutInterval
+                If timeOutElapsed > manager.timeOutTotal Then
                     Throw New COMException(manager.timeOutMessage, &H80040845)
                 End If
             Else
-                timeOutIntervalntervalCount = 0
+                timeOutElapsed = 0
             End If
             ' For each message, check for errors and for error fields
             If ev.Type = [Event].EventType.RESPONSE Or ev.Type = [Event].EventType.PARTIAL_RESPONSE Then
@@ -759,7 +759,7 @@ Public Class Database
         Dim dateArray As Date()
         Dim dateList As ArrayList
         Dim valueList As ArrayList
-        Dim timeOutIntervalntervalCount As Integer
+        Dim timeOutElapsed As Integer
 
         ' Parse the object description to get the yellow key, if applicable
 
@@ -985,16 +985,16 @@ Public Class Database
             manager.session.SendRequest(termRequest, Nothing)
 
             didError = False
-            timeOutIntervalntervalCount = 0
+            timeOutElapsed = 0
             Do
                 ev = manager.session.NextEvent(manager.timeOutInterval)
                 If ev.Type = [Event].EventType.TIMEOUT Then
-                    timeOutIntervalntervalCount += manager.timeOutInterval
-                    If timeOutIntervalntervalCount > manager.timeOutTotal Then
+                    timeOutElapsed += manager.timeOutInterval
+                    If timeOutElapsed > manager.timeOutTotal Then
                         Throw New COMException(manager.timeOutMessage, &H80040845)
                     End If
                 Else
-                    timeOutIntervalntervalCount = 0
+                    timeOutElapsed = 0
                 End If
                 ' For each message, check for errors and for error fields
                 If ev.Type = [Event].EventType.RESPONSE Or ev.Type = [Event].EventType.PARTIAL_RESPONSE Then
@@ -1153,16 +1153,16 @@ Public Class Database
             valueList = New ArrayList
             securityIndex = 0
             operationTotal = 0
-            timeOutIntervalntervalCount = 0
+            timeOutElapsed = 0
             Do
                 ev = manager.session.NextEvent(manager.timeOutInterval)
                 If ev.Type = [Event].EventType.TIMEOUT Then
-                    timeOutIntervalntervalCount += manager.timeOutInterval
-                    If timeOutIntervalntervalCount > manager.timeOutTotal Then
+                    timeOutElapsed += manager.timeOutInterval
+                    If timeOutElapsed > manager.timeOutTotal Then
                         Throw New COMException(manager.timeOutMessage, &H80040845)
                     End If
                 Else
-                    timeOutIntervalntervalCount = 0
+                    timeOutElapsed = 0
                 End If
                 ' For each message, check for errors and for error fields
                 If ev.Type = [Event].EventType.RESPONSE Or ev.Type = [Event].EventType.PARTIAL_RESPONSE Then
@@ -1263,7 +1263,7 @@ Public Class Database
         Dim results As Element
         Dim elemCount As Integer
         Dim name As String
-        Dim timeOutIntervalntervalCount As Integer
+        Dim timeOutElapsed As Integer
         Dim currentElement As Element
         Dim cntr As Integer
 
@@ -1288,16 +1288,16 @@ Public Class Database
         ' Start search from beginning of search result list
 
         currentSearchResult = -1
-        timeOutIntervalntervalCount = 0
+        timeOutElapsed = 0
         Do
             ev = manager.session.NextEvent(manager.timeOutInterval)
             If ev.Type = [Event].EventType.TIMEOUT Then
-                timeOutIntervalntervalCount += manager.timeOutInterval
-                If timeOutIntervalntervalCount > manager.timeOutTotal Then
+                timeOutElapsed += manager.timeOutInterval
+                If timeOutElapsed > manager.timeOutTotal Then
                     Throw New COMException(manager.timeOutMessage, &H80040845)
                 End If
             Else
-                timeOutIntervalntervalCount = 0
+                timeOutElapsed = 0
             End If
             ' For each message, check for errors and for error fields
             If ev.Type = [Event].EventType.RESPONSE Or ev.Type = [Event].EventType.PARTIAL_RESPONSE Then
