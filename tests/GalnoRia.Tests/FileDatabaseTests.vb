@@ -26,6 +26,21 @@ Public Class FileDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub SearchInARelativeFolderLeavesTheCurrentDirectory()
+        ' The 2.1 structure reader changes to the folder for each code looked up and must change back.
+        Dim before = Directory.GetCurrentDirectory()
+        Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
+        Try
+            Dim cwd = Directory.GetCurrentDirectory()
+            Dim found = HostCalls.Search(HostCalls.OpenDb("GalnoRia.DatabaseManager", Path.Combine("data", "files")), "*")
+            Assert.Equal(3, found.Count)
+            Assert.Equal(cwd, Directory.GetCurrentDirectory())
+        Finally
+            Directory.SetCurrentDirectory(before)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SearchMatchesByWildcardOrByAttribute()
         Dim db = Open()
         Assert.Equal({QuarterlyXB}, HostCalls.Search(db, "generic*|name").Keys.ToArray())
@@ -72,6 +87,22 @@ Public Class FileDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub CompactSearchSkipsAnEmptySeriesAndReadsMonthlyPeriods()
+        ' data\compact: months.xml, a series without Obs before one with "2020-M01" periods;
+        ' longkey.xml, two series whose keys differ only after 255 characters.
+        Dim db = HostCalls.OpenDb("GalnoRia.DatabaseManager", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "compact"))
+        Dim found = HostCalls.Search(db, "*")
+        Assert.Equal({"months__FREQ=M.REF_AREA=XA", "months__FREQ=M.REF_AREA=XB"}, found.Keys.Where(Function(k) k.StartsWith("months")).OrderBy(Function(k) k).ToArray())
+        ' The keys are cut to 255 characters, so the second series gives no id of its own.
+        Assert.Equal(255, Assert.Single(found.Keys, Function(k) k.StartsWith("longkey")).Length)
+        Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
+        db.ReadObject("months__FREQ=M.REF_AREA=XB", "", attr, vals, ids)
+        Assert.Equal({"2020M01", "2020M02"}, ids)
+        Dim a = HostCalls.ToDictionary(attr)
+        Assert.Equal({"2020M01", "2020M02"}, {a("start"), a("end")})
+    End Sub
+
+    <Fact>
     Public Sub ReadByPositionAndAttributesOnly()
         Dim db = Open()
         Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
@@ -79,6 +110,16 @@ Public Class FileDatabaseTests
         Assert.Equal({"2020M01", "2020M02"}, ids)
         db.ReadObjectAttributes(QuarterlyXB, "", attr)
         Assert.Equal("Area B", HostCalls.ToDictionary(attr)("description"))
+    End Sub
+
+    <Fact>
+    Public Sub GenericAllDimensionsListsEveryDataSet()
+        ' data\alldims: a 2.1 generic AllDimensions file, where each DataSet is one series.
+        Dim db = HostCalls.OpenDb("GalnoRia.DatabaseManager", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "alldims"))
+        Assert.Equal({"alldims__s001__REF_AREA", "alldims__s002__REF_AREA"}, HostCalls.Search(db, "*").Keys.OrderBy(Function(k) k).ToArray())
+        Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
+        db.ReadObject("alldims__s002__REF_AREA", "", attr, vals, ids)
+        Assert.Equal({"XB"}, vals)
     End Sub
 
     <Fact>
