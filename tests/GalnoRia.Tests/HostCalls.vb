@@ -38,10 +38,10 @@ Public Class HostCalls
         End SyncLock
     End Sub
 
-    ''' <summary>CreateObject(progId), GetAttributes(ClientInfo), OpenDb(dbId).</summary>
-    Public Shared Function OpenDb(progId As String, dbId As String, Optional ByRef attributes As String = Nothing) As IDatabase
+    ''' <summary>CreateObject(progId), GetAttributes(ClientInfo, with options in its brackets), OpenDb(dbId).</summary>
+    Public Shared Function OpenDb(progId As String, dbId As String, Optional ByRef attributes As String = Nothing, Optional options As String = "") As IDatabase
         Dim mgr As IDatabaseManager = CreateObject(progId)
-        attributes = mgr.GetAttributes(ClientInfo)
+        attributes = mgr.GetAttributes(ClientInfo.Replace("()", "(" & options & ")"))
         Return mgr.OpenDb(dbId, OpenCreateMode.OpenExisting, ReadWriteMode.ReadOnly, "", "", "")
     End Function
 

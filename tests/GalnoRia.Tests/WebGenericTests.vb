@@ -10,8 +10,8 @@ Public Class WebGenericTests
         HostCalls.StartWebServices()
     End Sub
 
-    Private Shared Function Open(mgr As String, dbId As String, Optional ByRef attributes As String = Nothing) As IDatabase
-        Return HostCalls.OpenDb("GalnoRia" & mgr & ".DatabaseManager", dbId, attributes)
+    Private Shared Function Open(mgr As String, dbId As String, Optional ByRef attributes As String = Nothing, Optional options As String = "") As IDatabase
+        Return HostCalls.OpenDb("GalnoRia" & mgr & ".DatabaseManager", dbId, attributes, options)
     End Function
 
     ''' <summary>ReadObject: (attributes, "period=value" lines).</summary>
@@ -29,9 +29,10 @@ Public Class WebGenericTests
     <Theory>
     <InlineData("IMF", "IMF"), InlineData("UN", "UN"), InlineData("ABS", "ABS")>
     <InlineData("BBK", "Deutsche Bundesbank"), InlineData("Insee", "Insee")>
-    Public Sub DescribeNamesTheDatabase(mgr As String, dbId As String)
+    <InlineData("Insee", "Insee", "proxyserver=")>   ' an empty proxy server option: no proxy
+    Public Sub DescribeNamesTheDatabase(mgr As String, dbId As String, Optional options As String = "")
         Dim attributes As String = Nothing
-        Open(mgr, dbId, attributes)
+        Open(mgr, dbId, attributes, options)
         Assert.Contains("dbid=" & dbId, attributes)
         Assert.Contains("search=browser", attributes)
     End Sub

@@ -99,6 +99,11 @@ Public Class WebTreeTests
         Assert.Equal(&H800403F5, ex.ErrorCode)
         ex = Assert.Throws(Of COMException)(Sub() Read(Open("GalnoRiaStatCan.DatabaseManager", "StatCan"), "DF_99999999__M.1", ids, vals))
         Assert.Equal(&H800403F5, ex.ErrorCode)
+        ' A known dataflow without "__" and a key is not found either.
+        ex = Assert.Throws(Of COMException)(Sub() Read(Open("GalnoRiaOECD.DatabaseManager", "OECD"), "DSD_NAMAIN1@DF_QNA", ids, vals))
+        Assert.Equal(&H800403F5, ex.ErrorCode)
+        ex = Assert.Throws(Of COMException)(Sub() Read(Open("GalnoRiaStatCan.DatabaseManager", "StatCan"), "DF_17100009", ids, vals))
+        Assert.Equal(&H800403F5, ex.ErrorCode)
         ex = Assert.Throws(Of COMException)(Sub() Open("GalnoRiaECB.DatabaseManager", "ECB").ReadObjectAttributes("NOPE__M.USD", "", attr))
         Assert.Equal(&H800407F7, ex.ErrorCode)
         Assert.Contains("NOPE", ex.Message)
@@ -117,9 +122,11 @@ Public Class WebTreeTests
     <Fact>
     Public Sub TreesFollowTheCategoriesOfEachService()
         HostCalls.StartWebServices()
-        ' ECB: scheme > category > dataflow; an empty category is left out, an uncategorised flow goes to Others.
+        ' ECB: scheme > category > dataflow; an empty category is left out, an uncategorised flow goes to Others,
+        ' a categorisation of a flow missing from the dataflow list (STS) is skipped.
         Dim ecb = Paths(New ECBService(New ECBRepository("https://data-api.ecb.europa.eu/service")).GetAllDatasetsTree())
         Assert.Contains("Datasets/Economic concepts/Exchange rates/Exchange Rates (EXR)", ecb)
+        Assert.Contains("Datasets/Economic concepts/Prices, output, demand and labour/Indices of Consumer prices (ICP)", ecb)
         Assert.Contains("Datasets/Others/Others/Real Time Database (RTD)", ecb)
         Assert.DoesNotContain(ecb, Function(p) p.Contains("Government finance"))
         ' OECD: the categorisation target is a dot path into nested categories.
