@@ -204,8 +204,8 @@ Public Class CompactXmlDataReader
             valueDim = dsdReader.GetPrimaryMeasure()
         End If
         ' Attribute names come from the first Obs found in any series in serieslist and are reused
-        ' for every series. Each pass resets to the DSD names first, so a name containing TIME or
-        ' VALUE replaces them only when it is the last attribute.
+        ' for every series. The DSD names are the defaults, and a name containing TIME or VALUE
+        ' replaces them only when the Obs do not carry the DSD name.
         Dim firstObs As XElement = Nothing
         For Each ser As XElement In serieslist
             firstObs = ser.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs").FirstOrDefault()
@@ -217,22 +217,22 @@ Public Class CompactXmlDataReader
             Return
         End If
         Dim attributes As IEnumerable(Of XAttribute) = firstObs.Attributes()
+        If (timeDim.Length > 0) Then
+            timeDimension = timeDim
+        End If
+        If (valueDim.Length > 0) Then
+            valueDimension = valueDim
+        End If
         For Each att As XAttribute In attributes
             Dim attname As String = att.Name.ToString()
-            If (timeDim.Length > 0) Then
-                timeDimension = timeDim
-            End If
             If attname.Contains("TIME") And attname.Equals(timeDim) Then
                 timeDimension = timeDim
-            ElseIf attname.Contains("TIME") Then
+            ElseIf attname.Contains("TIME") AndAlso attributes.All(Function(a) a.Name.ToString() <> timeDim) Then
                 timeDimension = attname
-            End If
-            If (valueDim.Length > 0) Then
-                valueDimension = valueDim
             End If
             If attname.Contains("VALUE") And attname.Equals(valueDim) Then
                 valueDimension = valueDim
-            ElseIf attname.Contains("VALUE") Then
+            ElseIf attname.Contains("VALUE") AndAlso attributes.All(Function(a) a.Name.ToString() <> valueDim) Then
                 valueDimension = attname
             End If
         Next

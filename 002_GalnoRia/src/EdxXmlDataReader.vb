@@ -314,28 +314,30 @@ Public Class StructureSpecificXSXmlDataReader
         ' Test on the first obs found in any serie
         Dim firstObs As XElement = (From ob As XElement In serieslist.Descendants() Where ob.Name.LocalName = "Obs").FirstOrDefault()
         If firstObs Is Nothing Then Exit Sub
+        ' The DSD names are the defaults, and an attribute containing TIME or VALUE replaces them
+        ' only when the Obs do not carry the DSD name.
+        If TIME_DIMENSION.Length > 0 Then
+            timeDimension = TIME_DIMENSION
+        End If
+        If VALUE_DIMENSION.Length > 0 Then
+            valueDimension = VALUE_DIMENSION
+        End If
         For Each xAtt In firstObs.Attributes()
 
             Dim strAttName As String = xAtt.Name.ToString()
 
-            If TIME_DIMENSION.Length > 0 Then
-                timeDimension = TIME_DIMENSION
-            End If
             If strAttName.Contains("TIME") And strAttName.Equals(TIME_DIMENSION) Then
                 timeDimension = TIME_DIMENSION
             Else
-                If strAttName.Contains("TIME") Then
+                If strAttName.Contains("TIME") AndAlso firstObs.Attributes().All(Function(a) a.Name.ToString() <> TIME_DIMENSION) Then
                     timeDimension = strAttName
                 End If
             End If
 
-            If VALUE_DIMENSION.Length > 0 Then
-                valueDimension = VALUE_DIMENSION
-            End If
             If strAttName.Contains("VALUE") And strAttName.Equals(VALUE_DIMENSION) Then
                 valueDimension = VALUE_DIMENSION
             Else
-                If strAttName.Contains("VALUE") Then
+                If strAttName.Contains("VALUE") AndAlso firstObs.Attributes().All(Function(a) a.Name.ToString() <> VALUE_DIMENSION) Then
                     valueDimension = strAttName
                 End If
             End If

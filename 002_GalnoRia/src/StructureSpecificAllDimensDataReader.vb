@@ -207,11 +207,10 @@ Public Class StructureSpecificAllDimensDataReader
         varAtt = serieslist.Descendants(). _
                  Where(Function(ob) ob.Name.LocalName = "Obs").Take(1).Attributes
 
-        ' The time name starts as the DSD name when there is one, and a TIME attribute overrides it
-        ' when the Obs do not carry the DSD name.
-        ' For the value, each pass resets to the DSD name and a VALUE attribute then overrides it,
-        ' so the last attribute of the first Obs decides the value result.
+        ' The time and value names start as the DSD names when there are some, and a TIME or VALUE
+        ' attribute overrides them when the Obs do not carry the DSD name.
         If tDim.Length > 0 Then timeDimension = tDim
+        If valDim.Length > 0 Then valueDimension = valDim
         For Each obsAttribute As XAttribute In varAtt
             Dim attname As String = obsAttribute.Name.ToString
             If attname.Contains("TIME") And attname.Equals(tDim) Then
@@ -221,10 +220,9 @@ Public Class StructureSpecificAllDimensDataReader
             End If
 
 
-            If valDim.Length > 0 Then valueDimension = valDim
             If attname.Contains("VALUE") And attname.Equals(valDim) Then
                 valueDimension = valDim
-            ElseIf attname.Contains("VALUE") Then
+            ElseIf attname.Contains("VALUE") AndAlso varAtt.All(Function(a) a.Name.ToString() <> valDim) Then
                 valueDimension = attname
             End If
         Next
