@@ -284,9 +284,6 @@ Public Class OECDLegacyService
             Dim val As String = ""
             ' The table ignores case, so filter ids are found in any case.
             val = ht.Item(dimName)
-            If val Is Nothing Then
-                val = ht.Item(dimName.ToUpper)
-            End If
             If val = "*" Then
                 val = ""
             Else

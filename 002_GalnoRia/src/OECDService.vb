@@ -586,9 +586,6 @@ Public Class OECDService
 
             ' The table ignores case, so filter keys match in any case.
             dimVal = htFilters(dimName)
-            If dimVal Is Nothing Then
-                dimVal = htFilters(dimName.ToUpper())
-            End If
             If dimVal = "*" Then
                 'EViews does not like * in flat-file path and it gives an error
                 dimVal = ""

@@ -285,9 +285,6 @@ Public Class StatCanService
             ' The Hashtable ignores case, so names are found whatever their case, including
             ' a mixed-case name such as "Geo".
             dimVal = ht(dmID)
-            If dimVal Is Nothing Then
-                dimVal = ht(dmID.ToUpper)
-            End If
             If dimVal = "*" Then
                 dimVal = ""
             Else

@@ -139,7 +139,6 @@ Public Class XmlDSDReader2_1
 
             ' Not finding the concept in a document moves the search on to the next one.
             If oStructureInfo Is Nothing Then
-                GetCodeDesc = vsConceptValue
                 Continue For
             Else
                 Dim oConceptInfo As ConceptInfo = FindConcept(dsdDoc, oStructureInfo.urn, oStructureInfo.id, structureURL)
