@@ -139,7 +139,7 @@ Public Class frmPickDataset
         If FilterTB.TextLength > 0 Then
             ' Single quotes are doubled so the typed text stays inside the RowFilter string
             ' literal, and pattern characters are bracketed so they match literally.
-            Dim filter As String = String.Format("DataSetId like '%{0}%' Or DataSetDescription like '%{0}%'", System.Text.RegularExpressions.Regex.Replace(FilterTB.Text.Replace("'", "''"), "[\[\]*%]", "[$0]"))
+            Dim filter As String = String.Format("DataSetId like '%{0}%' Or DataSetDescription like '%{0}%'", ucSearchDatasets.EscapeLikeValue(FilterTB.Text))
             dvDataSet.RowFilter = filter
         End If
         DataSetsGridView.DataSource = dvDataSet

@@ -263,10 +263,9 @@ Public Class frmPickSeries
         Dim piNumCol As Integer = SeriesDataGridView.ColumnCount
 
         Dim rowFilter As String = ""
-        ' Single quotes are doubled so the text stays inside the quoted RowFilter literal.
-        Dim filterText As String = FilterTB.Text.Replace("'", "''")
-        ' Pattern characters are bracketed so they match literally.
-        filterText = System.Text.RegularExpressions.Regex.Replace(filterText, "[\[\]*%]", "[$0]")
+        ' Single quotes are doubled so the text stays inside the quoted RowFilter literal, and
+        ' pattern characters are bracketed so they match literally.
+        Dim filterText As String = ucSearchDatasets.EscapeLikeValue(FilterTB.Text)
         'get header text fields of all visible columns and and add them to filter
         Dim list As List(Of String) = New List(Of String)
         For i As Integer = 0 To piNumCol - 1

@@ -258,7 +258,7 @@ Public Class ucSearchDatasets
 
     End Sub
 
-    Private Function EscapeLikeValue(sValue As String) As String
+    Friend Shared Function EscapeLikeValue(sValue As String) As String
         Dim sb As New System.Text.StringBuilder()
         For Each ch As Char In sValue
             If ch = "'"c Then
