@@ -89,7 +89,7 @@ Public Class GenericXSXmlDataReader
             ' id on the first Obs. The Obs id and time keys need a first Obs whose first child carries an id.
             If XmlDataReader.bUseAttributesAsSeries Then
                 Dim oElemFirst = xSeries.Descendants().Where(Function(ob) ob.Name.LocalName = "Obs")
-                Dim obIDAttr As String = CType(oElemFirst.Take(1).Elements().Take(1).Attributes(XName.Get("id")).FirstOrDefault(), String)
+                Dim obIDAttr As String = CStr(oElemFirst.FirstOrDefault()?.Elements().FirstOrDefault()?.Attribute(XName.Get("id")))
                 If obIDAttr IsNot Nothing Then
                     If compSeriesKey > "" Then
                         completeSeriesKey = Me.DatasetID.ToLower() & "__" & compSeriesKey & "__" & obIDAttr
