@@ -609,18 +609,13 @@ Public Class Database
                 freqTokenPos = Len(startDateStr) - 1
             End If
             sDate = Left(startDateStr, freqTokenPos)
-            ' A dash after the first character means ISO yyyy-MM-dd. A date eight characters long,
-            ' such as "15/03/20", uses the two-digit-year local pattern. Anything else uses the
-            ' four-digit pattern.
+            ' A dash after the first character means ISO yyyy-MM-dd. Otherwise the four-digit local
+            ' pattern is tried first and the two-digit-year one, for a date such as "15/03/20", next.
             If sDate.IndexOf("-") > 0 Then
                 srcStartdate = Date.ParseExact(sDate, isoDateFormatLong, USCultInfo)
             Else
                 Try
-                    If Len(sDate) = 8 Then
-                        srcStartdate = Date.ParseExact(sDate, altLocalDateFormat, USCultInfo)
-                    Else
-                        srcStartdate = Date.ParseExact(sDate, quotedLocalDateFormat, USCultInfo)
-                    End If
+                    srcStartdate = Date.ParseExact(sDate, {quotedLocalDateFormat, altLocalDateFormat}, USCultInfo, DateTimeStyles.None)
                 Catch ex As Exception
                     Throw ex
                 End Try

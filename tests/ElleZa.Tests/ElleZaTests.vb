@@ -127,6 +127,9 @@ Public Class ElleZaTests
         a = Attrs(attr)
         Assert.Equal("INTL BUSINESS MACHINES CORP", a("Description"))
         Assert.Equal({"DAILY", #10/1/2019#, #12/31/2020#}, {a("freq"), a("start"), a("end")})
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")   ' the start is "1/2/2020", eight characters
+        Open("Comdty").ReadObjectAttributes("GC1 Comdty", "", attr)
+        Assert.Equal(#1/2/2020#, Attrs(attr)("start"))
     End Sub
 
     <Theory>
