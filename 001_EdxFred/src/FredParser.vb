@@ -1760,8 +1760,9 @@ Public Class FredParser
         If analogList.Count > itemLimit Then
             limitExceeded = True
             Dim c As FredTagGroupInfo = TagGroupLookup(groupId)
-            ' Sorted descending, so the truncation below keeps the itemLimit highest ranked tags.
-            analogList.Sort(New tagComparer(c.tagSortField, True))
+            ' Sorted descending, so the truncation below keeps the itemLimit highest ranked tags. A
+            ' group without a sort field, such as Frequency, is ranked by popularity.
+            analogList.Sort(New tagComparer(If(c.tagSortField, "popularity"), True))
             analogList.RemoveRange(itemLimit, analogList.Count - itemLimit)
             ' The required item is moved or inserted at the front, so the result can hold
             ' itemLimit + 1 items: a limit of 3 with the item outside the top 3 gives 4.

@@ -160,6 +160,10 @@ Public Class BrowserTests
         Command("Filter by Tags...", "GDPC1")
         Assert.Equal("..,104,GDP,GDPC1", Items())
         Assert.EndsWith("#Quarterly,#Sa", Texts(bar.Items))
+        ' over the limit, a group without a sort field keeps its most popular tags
+        Dim exceeded As Boolean
+        Assert.Equal({"monthly", "quarterly", "annual"}, CType(db, CategoryBrowserControl.ICategorySource).GetTagGroupContents("freq", 3, exceeded, Nothing))
+        Assert.True(exceeded)
     End Sub
 
     <Fact>
