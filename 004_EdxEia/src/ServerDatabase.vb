@@ -65,6 +65,8 @@ Public Class ServerDatabase
                 Else
                     Throw New COMException("unexpected reply from server", -2147219387)
                 End If
+            Else
+                Throw New COMException("unexpected reply from server", -2147219387)
             End If
         Else
             Throw New COMException("unable to fetch series from server", -2147219387)
@@ -97,6 +99,8 @@ Public Class ServerDatabase
                 Else
                     Throw New COMException("unexpected reply from server", -2147219387)
                 End If
+            Else
+                Throw New COMException("unexpected reply from server", -2147219387)
             End If
         Else
             Throw New COMException("unable to fetch series information from server", -2147219387)
