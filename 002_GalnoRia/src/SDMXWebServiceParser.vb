@@ -109,7 +109,7 @@ Public Class SDMXWebServiceParser
         ' Nothing reader is still stored, so later lookups return Nothing instead of an older
         ' reader.
         rdr = sdmxDataReaders.Item(datasetId.ToLower())
-        If Not rdr Is Nothing Then
+        If sdmxDataReaders.ContainsKey(datasetId.ToLower()) Then
             sdmxDataReaders.Remove(datasetId.ToLower())
         End If
         rdr = XmlDataReader.InitializeXmlDataReaderWS(sdmxDataFile, sdmxDSD, sdmxDataFileType, sdmxDataFileVersion, datasetId)
@@ -726,8 +726,9 @@ Public Class SDMXWebServiceParser
             '' Make sure the downloaded content is usable by checking the first xml element.
             firstDataReader = XmlFileReader.ExtractFirstElementAsReader(fname, "DataSet", Nothing)
 
-            ' A response without a DataSet element is treated as a server error. The Text elements
-            ' under the footer Message are joined, one per line, into the exception.
+            ' A response without a DataSet element is treated as a server error when it has a footer.
+            ' The Text elements under the footer Message are joined, one per line, into the exception.
+            ' Without a footer, the file goes on to be searched like any other.
             contentFound = firstDataReader IsNot Nothing AndAlso firstDataReader.Read() AndAlso firstDataReader.NodeType = XmlNodeType.[Element]
 
             If Not contentFound Then
@@ -750,7 +751,7 @@ Public Class SDMXWebServiceParser
                 End If
             End If
 
-            firstDataReader.Close()
+            firstDataReader?.Close()
 
             Dim sdmxDataFileType2 As String = ""
             ' The series of every dataset processed are collected. GetSeriesInformation also
