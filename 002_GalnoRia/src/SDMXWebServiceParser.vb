@@ -108,12 +108,8 @@ Public Class SDMXWebServiceParser
         ' Any reader already stored for this dataset is replaced by one over the new file. A
         ' Nothing reader is still stored, so later lookups return Nothing instead of an older
         ' reader.
-        rdr = sdmxDataReaders.Item(datasetId.ToLower())
-        If sdmxDataReaders.ContainsKey(datasetId.ToLower()) Then
-            sdmxDataReaders.Remove(datasetId.ToLower())
-        End If
         rdr = XmlDataReader.InitializeXmlDataReaderWS(sdmxDataFile, sdmxDSD, sdmxDataFileType, sdmxDataFileVersion, datasetId)
-        sdmxDataReaders.Add(datasetId.ToLower(), rdr)
+        sdmxDataReaders(datasetId.ToLower()) = rdr
 
         If Not rdr Is Nothing Then
             ' ".SDMX" is stripped in any case before the selection is read.
